@@ -1,0 +1,186 @@
+Imports System.Data.Common
+Imports System.Net
+Imports System.Net.Http
+Imports System.Runtime.InteropServices
+Imports System.Security.Cryptography
+Imports System.Text
+Imports System.Text.Json
+Imports Npgsql
+
+Partial Public Class SyncDb
+
+
+    Private Async Function DoSync() As Task
+
+
+        ' Shared by every agenda in this run, so a record uploaded for one agenda is skipped for
+        ' the rest.
+        SyncUploadControl = New Dictionary(Of String, Boolean)
+
+        Dim au As New Dictionary(Of Integer, String)
+        Dim cmd = Db.NewQuery($"SELECT ""Age_ln_Counter"", ""Fld1"" FROM ""Agendas""")
+
+        Await Db.ExecQuery(cmd, Sub(r)
+                                    ' Add throws if two agendas share the same counter.
+                                    au.Add(r.GetInt32(0), r.GetString(1))
+                                End Sub, False)
+
+
+        For Each r In au
+            Dim downloadTable As New Dictionary(Of String, Dictionary(Of String, String))
+            Dim uploadTable As New Dictionary(Of String, Dictionary(Of String, String))
+
+            Await SyncCheckSyncIDHash(r, downloadTable)
+
+            RaiseEvent printLog(Me, "Download:")
+            ' Downloads run in this fixed order; tables with no downloaded changes are skipped.
+            For Each table In {"Agendas", "Classificacoes", "Status", "Convenios", "Pacientes", "Compromissos", "CompromissosData", "Sch_Extend", "Sch_Contact"}
+                RaiseEvent printLog(Me, table)
+                Dim recDic As Dictionary(Of String, String) = Nothing
+                If Not downloadTable.TryGetValue(table, recDic) Then Continue For
+                Await SyncCheckTableRecord(table, recDic, uploadTable)
+            Next
+            RaiseEvent printLog(Me, "Upload:")
+            For Each kvp In uploadTable
+                RaiseEvent printLog(Me, kvp.Key)
+                Await SyncUploadTableRecord(kvp.Key, kvp.Value)
+            Next
+        Next
+
+        SyncUploadControl = Nothing
+
+    End Function
+
+
+    Private Async Function SyncUploadTableRecord(table As String, SyncID As String, Hash As String, Optional Ignore As Boolean = False) As Task(Of Boolean)
+        Dim dic As New Dictionary(Of String, String)
+        dic.Add(SyncID, Hash)
+        Await SyncUploadTableRecord(table, dic, Ignore)
+        ' True once the record has left the dictionary, meaning it was uploaded, sent with Ignore,
+        ' or already handled in this run.
+        Return If(dic.Count > 0, False, True)
+
+    End Function
+
+    Private Async Function SyncUploadTableRecord(table As String, uploadTable As Dictionary(Of String, String), Optional Ignore As Boolean = False) As Task
+
+        Dim f1 As String
+        Dim UpSync As Boolean
+
+
+        For Each suv As KeyValuePair(Of String, String) In uploadTable
+
+            f1 = suv.Key
+            UpSync = False
+            If Not SyncUploadControl.TryGetValue($"{table}.{f1}", UpSync) Then
+                UpSync = False
+            End If
+            RaiseEvent printLog(Me, $"{f1} need upload? {Not UpSync}")
+            If UpSync Then
+                uploadTable.Remove(f1)
+                Continue For
+            End If
+
+            Dim dd As Dictionary(Of String, Object)
+
+            ' Marked before the upload is tried, so links that point back here do not recurse
+            ' again; a failed record also stays marked for the rest of the run.
+            If Not SyncUploadControl.TryAdd($"{table}.{f1}", True) Then SyncUploadControl($"{table}.{f1}") = True
+            UpSync = False
+
+            Dim cmd = Db.NewQuery($"SELECT * FROM ""{table}"" WHERE ""Fld1"" = @syncid")
+            cmd.Parameters.AddWithValue("syncid", f1)
+            dd = Await Db.ExecQueryDic(cmd, False)
+
+            If dd Is Nothing Then
+                forceSync = True
+                Continue For
+            Else
+                If table = "Pacientes" Then
+                    dd("Entity") = "Paciente"
+                    dd("EntityID") = f1
+                End If
+
+                Dim value As String = ""
+                ' Rows without Fld3 leave UpSync False and are skipped below without setting
+                ' forceSync.
+                If dd.TryGetValue("Fld3", value) Then
+                    dd("Fld3") = Crypt.GetGRDeCrypt(value, HiDb.GetCounterValue(table, dd), f1)
+                    Dim fld4Decrypt As String = ""
+                    ' Fld4 is appended to the decrypted Fld3, and the merged text is encrypted
+                    ' again and written back with Fld4 cleared.
+                    If dd.TryGetValue("Fld4", fld4Decrypt) And Trim(CStr(fld4Decrypt)) <> "" Then
+
+                        dd("Fld3") = dd("Fld3") & " " & CStr(fld4Decrypt)
+                        dd.Remove("Fld4")
+
+                        ' Only matches if Fld4 still holds the value read above, so the upload
+                        ' goes ahead only when the write-back changed a row.
+                        Dim cmdup = Db.NewQuery($"UPDATE ""{table}"" SET ""Fld4"" = '', ""Fld3"" = @version WHERE ""Fld1"" = @syncid and ""Fld4"" = @fld4")
+                        cmdup.Parameters.AddWithValue("syncid", f1)
+                        cmdup.Parameters.AddWithValue("version", Crypt.GetGRCrypt(dd("Fld3"), HiDb.GetCounterValue(table, dd)))
+                        cmdup.Parameters.AddWithValue("fld4", fld4Decrypt)
+                        Dim ee As Integer = Await Db.ExecQueryUpdate(cmdup, False)
+                        UpSync = ee > 0
+                    Else
+                        UpSync = True
+                    End If
+                End If
+
+            End If
+
+            If Not UpSync Then Continue For
+
+            For Each dv As KeyValuePair(Of String, Object) In dd
+                Dim ftable As String = DbHiDoctor.GetRelationField(table, dv.Key)
+                If ftable = "" Then Continue For
+                Dim cf As Integer
+                ' A "P" prefix links to a patient, e.g. "P42" means counter 42 in Pacientes.
+                If dv.Key = "Comp_tx_Link" And Mid(CStr(dv.Value), 1, 1) = "P" Then
+                    cf = Val(Mid(CStr(dv.Value), 2))
+                    ftable = "Pacientes"
+                Else
+                    cf = Val(dv.Value)
+                End If
+
+                ' Val gives 0 for empty or non-numeric values, so those are not treated as links.
+                If cf > 0 Then
+
+                    Dim cmd2 = Db.NewQuery($"SELECT ""Fld1"" FROM ""{ftable}"" WHERE ""{HiDb.GetCounterName(ftable)}"" = @counter")
+                    cmd2.Parameters.AddWithValue("counter", cf)
+                    ' The counter is swapped for the linked record's Fld1, and that record is
+                    ' uploaded first with an empty hash and Ignore set.
+                    If Await Db.ExecQuery(cmd2, Sub(rd)
+                                                    dd(dv.Key) = rd.GetString(0)
+                                                End Sub, False) Then
+                        ' Each link's result replaces UpSync, so the last link processed decides.
+                        UpSync = Await SyncUploadTableRecord(ftable, dd(dv.Key), "", True)
+                    End If
+                End If
+            Next
+
+
+            'post sync
+
+            If UpSync Then
+                Dim res As RestClient.Response = Await Rest.PostJsonBody(Of Dictionary(Of String, Object))($"/record/{table}/{suv.Key}/full",
+                   New String(,) {
+                                       {"hash", suv.Value},
+                                       {"ignore", IIf(Ignore, "1", "0")}},
+                  dd, True)
+
+                ' Uploads sent with Ignore leave the dictionary whatever status comes back.
+                If Ignore OrElse res.Status = HttpStatusCode.OK Then
+                    uploadTable.Remove(f1)
+                Else
+                    forceSync = True
+                End If
+            Else
+                forceSync = True
+            End If
+
+
+        Next
+    End Function
+
+End Class
