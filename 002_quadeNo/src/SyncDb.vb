@@ -11,7 +11,9 @@ Partial Public Class SyncDb
             Await ExecQuery(cmd,
                 Function(dbr As NpgsqlDataReader)
                     If lst Is Nothing Then lst = New List(Of Object)
-                    lst.Add(dbr)
+                    For i = 0 To dbr.FieldCount - 1
+                        lst.Add(dbr.GetValue(i))
+                    Next
                     Return True
                 End Function,
             debug)

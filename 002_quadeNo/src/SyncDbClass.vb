@@ -387,6 +387,18 @@ Partial Public Class SyncDb
             Return r
         End Function
 
+        ''' <summary>
+        ''' Puts the current row into r, keyed by column name; False stops the read after this row.
+        ''' </summary>
+        Private Shared Function ReadOneRowDic(ByRef r As Object, reader As NpgsqlDataReader) As Boolean
+            Dim row As New Dictionary(Of String, Object)
+            For i = 0 To reader.FieldCount - 1
+                row(reader.GetName(i)) = reader.GetValue(i)
+            Next
+            r = row
+            Return False
+        End Function
+
 
     End Class
 End Class

@@ -139,9 +139,10 @@ Public Class frmMain
         TrayNotifyIcon.Icon = Me.Icon
         TrayNotifyIcon.Text = Application.ProductName
         TrayNotifyIcon.Text = Application.ProductName
-        ' Config animated size
-        Me.Width = 0
-        Me.Height = 0
+        ' Config animated size: the smallest size the form allows (Windows clamps 0 to it; Mono fails
+        ' drawing a zero-size window)
+        Me.Width = Me.MinimumSize.Width
+        Me.Height = Me.MinimumSize.Height
 
         ' Preload animations
         ' Load varius animated gifs into a List(of ...)
