@@ -8,5 +8,5 @@ sh stubs/postgres.sh quadeno_test
 dotnet build -v q -nologo 002_quadeNo/tests
 sh stubs/native/build.sh 002_quadeNo/tests/bin/Debug/net48
 (cd 002_quadeNo/tests/bin/Debug/net48 &&
-  mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" quadeNo.Tests.dll)
+  mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" quadeNo.Tests.dll -noshadow)
 dotnet test -nologo 001_dorleTro/tests

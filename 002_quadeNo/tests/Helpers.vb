@@ -31,7 +31,7 @@ Public Module Helpers
 
     Public Function CallPrivate(obj As Object, name As String, ParamArray args() As Object) As Object
         Dim t As Type = If(TypeOf obj Is Type, obj, obj.GetType())
-        Dim m = t.GetMethods(Flags).First(Function(x) x.Name = name AndAlso x.GetParameters().Length = args.Length)
+        Dim m = t.GetMethod(name, Flags, Nothing, args.Select(Function(a) a.GetType()).ToArray(), Nothing)
         Return m.Invoke(If(TypeOf obj Is Type, Nothing, obj), args)
     End Function
 End Module
