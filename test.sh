@@ -7,6 +7,7 @@ export MONO_IOMAP=all
 sh stubs/postgres.sh quadeno_test
 dotnet build -v q -nologo 002_quadeNo/tests
 sh stubs/native/build.sh 002_quadeNo/tests/bin/Debug/net48
+x=; [ -n "$DISPLAY" ] || x="xvfb-run -a"
 (cd 002_quadeNo/tests/bin/Debug/net48 &&
-  mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" quadeNo.Tests.dll -noshadow)
+  $x mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" quadeNo.Tests.dll -noshadow)
 dotnet test -nologo 001_dorleTro/tests

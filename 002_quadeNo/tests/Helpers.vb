@@ -31,7 +31,9 @@ Public Module Helpers
 
     Public Function CallPrivate(obj As Object, name As String, ParamArray args() As Object) As Object
         Dim t As Type = If(TypeOf obj Is Type, obj, obj.GetType())
-        Dim m = t.GetMethod(name, Flags, Nothing, args.Select(Function(a) a.GetType()).ToArray(), Nothing)
+        Dim fits = Function(p As Reflection.ParameterInfo, a As Object) If(p.ParameterType.IsByRef, p.ParameterType.GetElementType(), p.ParameterType).IsInstanceOfType(a)
+        Dim m = t.GetMethods(Flags).First(Function(x) x.Name = name AndAlso x.GetParameters().Length = args.Length AndAlso
+                                              x.GetParameters().Zip(args, fits).All(Function(ok) ok))
         Return m.Invoke(If(TypeOf obj Is Type, Nothing, obj), args)
     End Function
 End Module
