@@ -6,6 +6,7 @@ cd "$(dirname "$0")"
 export MONO_IOMAP=all
 sh stubs/postgres.sh quadeno_test
 dotnet build -v q -nologo 002_quadeNo/tests
+dotnet build -v q -nologo stubs/SyncServer
 sh stubs/native/build.sh 002_quadeNo/tests/bin/Debug/net48
 x=; [ -n "$DISPLAY" ] || x="xvfb-run -a"
 (cd 002_quadeNo/tests/bin/Debug/net48 &&

@@ -68,7 +68,7 @@ Partial Public Class SyncDb
         Dim UpSync As Boolean
 
 
-        For Each suv As KeyValuePair(Of String, String) In uploadTable
+        For Each suv As KeyValuePair(Of String, String) In uploadTable.ToList()
 
             f1 = suv.Key
             UpSync = False
@@ -131,7 +131,7 @@ Partial Public Class SyncDb
 
             If Not UpSync Then Continue For
 
-            For Each dv As KeyValuePair(Of String, Object) In dd
+            For Each dv As KeyValuePair(Of String, Object) In dd.ToList()
                 Dim ftable As String = DbHiDoctor.GetRelationField(table, dv.Key)
                 If ftable = "" Then Continue For
                 Dim cf As Integer

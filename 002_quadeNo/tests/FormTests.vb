@@ -91,4 +91,17 @@ Public Class FormTests
         Assert.True(f.IsDisposed)
         Quit(f)
     End Sub
+
+    <Fact>
+    Public Sub SincronizarRunsAPassWhenAutomaticSyncIsOff()
+        File.WriteAllText(ConfigFile, "LSYN_AUTOFF=1" & vbLf & "DB=8|Clinica|60|" & ConnectionString & vbLf)
+        Dim f = Start()
+        Dim button As Button = GetPrivate(f, "btnSync")
+        Dim grid As DataGridView = GetPrivate(f, "grdDatabases")
+        PumpUntil(Function() button.Visible AndAlso grid.Rows.Count = 1)
+        Assert.Equal("", CStr(grid.Rows(0).Cells(2).Value))
+        button.PerformClick()
+        PumpUntil(Function() CStr(grid.Rows(0).Cells(2).Value) = "Erro ao sincronizar")
+        Quit(f)
+    End Sub
 End Class
