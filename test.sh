@@ -11,4 +11,6 @@ sh stubs/native/build.sh 002_quadeNo/tests/bin/Debug/net48
 x=; [ -n "$DISPLAY" ] || x="xvfb-run -a"
 (cd 002_quadeNo/tests/bin/Debug/net48 &&
   $x mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" quadeNo.Tests.dll -noshadow)
+dotnet build -v q -nologo stubs/CertHost
+dotnet stubs/CertHost/bin/Debug/net10.0/CertHost.dll install
 dotnet test -nologo 001_dorleTro/tests

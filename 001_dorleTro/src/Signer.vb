@@ -174,7 +174,7 @@ Public Class Signer
         Dim policies As New ArrayList
         ' An empty or missing file name falls back to Policies.xml beside this assembly. If that
         ' file is missing too, an empty list is returned.
-        If Not FileIO.FileSystem.FileExists(PoliciesFileName) Then PoliciesFileName = IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location) & "\Policies.xml"
+        If Not FileIO.FileSystem.FileExists(PoliciesFileName) Then PoliciesFileName = IO.Path.Combine(IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location), "Policies.xml")
         If FileIO.FileSystem.FileExists(PoliciesFileName) Then
             xmlDoc.Load(PoliciesFileName)
             ' ChildNodes(1) expects an XML declaration followed by the root element. Each child of
