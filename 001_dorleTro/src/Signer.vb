@@ -42,7 +42,6 @@ Public Class Signer
     Public Function GetCertificatesList() As ArrayList
         Dim certificates As New ArrayList
         Dim certificateICPBR As String
-        Dim certificateDocument As String = ""
         Dim x509Store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
         x509Store.Open(OpenFlags.OpenExistingOnly)
         Dim oCertificateCollection As X509Certificate2Collection = x509Store.Certificates
@@ -54,6 +53,7 @@ Public Class Signer
         oCertificateCollection = oCertificateCollection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.NonRepudiation, False)
         For Each x509 In oCertificateCollection
             certificateICPBR = GetICPBrasilInfo(x509)
+            Dim certificateDocument As String = ""
             ' A throwaway document is built only to reuse SetCertificateSubjectAlternativeData,
             ' which writes to an XML node, and read its Document attribute back.
             Dim xmlDoc As New XmlDocument
@@ -1269,13 +1269,13 @@ Public Class Signer
             zipfile.RemoveEntries(zipfile.Entries)
         End If
 #Enable Warning IDE0071, BC42016, BC42024
-        ' DotNetZip applies Password to entries added after it is set, so it is set before each
-        ' AddEntry.
+        ' DotNetZip applies Password and Encryption to entries added after they are set, so both
+        ' are set before each AddEntry.
+        zipfile.Encryption = Ionic.Zip.EncryptionAlgorithm.WinZipAes256
         zipfile.Password = pwd
         zipfile.AddEntry(contentFileName, bytesData)
         zipfile.Password = pwd
         zipfile.AddEntry(contentFileName & ".p7s", Convert.FromBase64String(signature))
-        zipfile.Encryption = Ionic.Zip.EncryptionAlgorithm.WinZipAes256
         ' Zip64 is used only when sizes require it.
         zipfile.UseZip64WhenSaving = Ionic.Zip.Zip64Option.AsNecessary
         zipfile.Save(zipFileName)

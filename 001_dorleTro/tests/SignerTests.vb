@@ -47,6 +47,30 @@ Public Class SignerTests
     End Sub
 
     <Fact>
+    Public Sub GetCertificatesGivesACertificateWithoutHolderDataAnEmptyDocument()
+        Dim added As New X509Certificate2Collection
+        Dim doc As New XmlDocument
+        Using store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
+            store.Open(OpenFlags.ReadWrite)
+            Try
+                ' Store order is not fixed, so certificates are added until one is listed after the holder's.
+                Dim listed As String()
+                Do
+                    added.Add(SelfSignedSigner("SEM DOCUMENTO " & added.Count))
+                    store.Add(added(added.Count - 1))
+                    doc.LoadXml(signer.GetCertificates())
+                    listed = doc.DocumentElement.ChildNodes.Cast(Of XmlNode).Select(Function(n) n.Attributes("Thumbprint").Value).ToArray()
+                Loop Until added.Cast(Of X509Certificate2).Any(Function(c) Array.IndexOf(listed, c.Thumbprint) > Array.IndexOf(listed, host.Thumbprint))
+                For Each cert As X509Certificate2 In added
+                    Assert.Equal("", Attribute(doc, $"/Certificates/Certificate[@Thumbprint='{cert.Thumbprint}']/@Document"))
+                Next
+            Finally
+                store.RemoveRange(added)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ShowCertificateReturnsAtOnceWithoutWindows()
         signer.ShowCertificate(host.Thumbprint, 1)
     End Sub
@@ -178,6 +202,7 @@ Public Class SignerTests
         Dim data = Content
         signer.CAdES_Export(zipName, "receita.txt", "Abcdef1!", data, signer.SignSignature(), cert.DocumentElement.InnerText)
         Using zip = Ionic.Zip.ZipFile.Read(zipName)
+            Assert.ThrowsAny(Of Exception)(Sub() zip("receita.txt").ExtractWithPassword(New MemoryStream, "wrong"))
             Dim read = Function(name As String)
                            Dim ms As New MemoryStream
                            zip(name).ExtractWithPassword(ms, "Abcdef1!")
@@ -187,7 +212,7 @@ Public Class SignerTests
             Dim p7s As New SignedCms(New ContentInfo(Content), True)
             p7s.Decode(read("receita.txt.p7s"))
             Assert.Equal(host.Thumbprint, p7s.Certificates.Cast(Of X509Certificate2).Single().Thumbprint)
-            Assert.ThrowsAny(Of Exception)(Sub() zip("receita.txt").ExtractWithPassword(New MemoryStream, "wrong"))
+            Assert.All(zip.Entries, Sub(entry) Assert.Equal(Ionic.Zip.EncryptionAlgorithm.WinZipAes256, entry.Encryption))
         End Using
     End Sub
 
@@ -210,25 +235,30 @@ Public Class SignerTests
         Assert.Contains("Status=""1""", chainInfo)
         Assert.Contains("Build: True", signer.GetChainInfo(host.Thumbprint))
 
-        Using key = RSA.Create(2048)
-            Dim request As New CertificateRequest("CN=Untrusted signer " & Guid.NewGuid().ToString("N"), key, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
-            request.CertificateExtensions.Add(New X509KeyUsageExtension(X509KeyUsageFlags.DigitalSignature Or X509KeyUsageFlags.NonRepudiation, True))
-            Dim untrusted = request.CreateSelfSigned(DateTimeOffset.Now.AddDays(-1), DateTimeOffset.Now.AddDays(1))
-            Assert.False(signer.CheckCertificateChain(untrusted, chainInfo))
-            Assert.Contains("<Error Code=", chainInfo)
-            Using store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
-                store.Open(OpenFlags.ReadWrite)
-                Dim withKey = X509CertificateLoader.LoadPkcs12(untrusted.Export(X509ContentType.Pkcs12), Nothing, X509KeyStorageFlags.PersistKeySet)
-                store.Add(withKey)
-                Try
-                    Assert.False(Sign(X509IncludeOption.EndCertOnly, False, thumbprint:=untrusted.Thumbprint))
-                    Assert.Contains("A cadeia do certificado digital selecionado não foi validada.", signer.SignErrorMsg())
-                Finally
-                    store.Remove(withKey)
-                End Try
-            End Using
+        Dim untrusted = SelfSignedSigner("Untrusted signer " & Guid.NewGuid().ToString("N"))
+        Assert.False(signer.CheckCertificateChain(untrusted, chainInfo))
+        Assert.Contains("<Error Code=", chainInfo)
+        Using store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
+            store.Open(OpenFlags.ReadWrite)
+            store.Add(untrusted)
+            Try
+                Assert.False(Sign(X509IncludeOption.EndCertOnly, False, thumbprint:=untrusted.Thumbprint))
+                Assert.Contains("A cadeia do certificado digital selecionado não foi validada.", signer.SignErrorMsg())
+            Finally
+                store.Remove(untrusted)
+            End Try
         End Using
     End Sub
+
+    ''' <summary>A self-signed certificate with the signing key usages and no holder data, its key kept.</summary>
+    Private Shared Function SelfSignedSigner(name As String) As X509Certificate2
+        Using key = RSA.Create(2048)
+            Dim request As New CertificateRequest("CN=" & name, key, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
+            request.CertificateExtensions.Add(New X509KeyUsageExtension(X509KeyUsageFlags.DigitalSignature Or X509KeyUsageFlags.NonRepudiation, True))
+            Dim created = request.CreateSelfSigned(DateTimeOffset.Now.AddDays(-1), DateTimeOffset.Now.AddDays(1))
+            Return X509CertificateLoader.LoadPkcs12(created.Export(X509ContentType.Pkcs12), Nothing, X509KeyStorageFlags.PersistKeySet)
+        End Using
+    End Function
 
     Private Shared Function GetStoreCertificate(thumbprint As String) As X509Certificate2
         Using store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
