@@ -3,7 +3,7 @@ Imports System.Xml
 Public Class ListTests
     Private ReadOnly signer As New dorleTro.Signer
 
-    Private Shared Function Ids(xml As String, attribute As String) As String()
+    Friend Shared Function Ids(xml As String, attribute As String) As String()
         Dim doc As New XmlDocument
         doc.LoadXml(xml)
         Return doc.DocumentElement.ChildNodes.Cast(Of XmlNode).Select(Function(n) n.Attributes(attribute).Value).ToArray()

@@ -49,7 +49,7 @@ Public Class SignerTests
     <Fact>
     Public Sub GetCertificatesGivesACertificateWithoutHolderDataAnEmptyDocument()
         Dim added As New X509Certificate2Collection
-        Dim doc As New XmlDocument
+        Dim xml As String
         Using store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
             store.Open(OpenFlags.ReadWrite)
             Try
@@ -58,11 +58,12 @@ Public Class SignerTests
                 Do
                     added.Add(SelfSignedSigner("SEM DOCUMENTO " & added.Count))
                     store.Add(added(added.Count - 1))
-                    doc.LoadXml(signer.GetCertificates())
-                    listed = doc.DocumentElement.ChildNodes.Cast(Of XmlNode).Select(Function(n) n.Attributes("Thumbprint").Value).ToArray()
+                    xml = signer.GetCertificates()
+                    listed = ListTests.Ids(xml, "Thumbprint")
                 Loop Until added.Cast(Of X509Certificate2).Any(Function(c) Array.IndexOf(listed, c.Thumbprint) > Array.IndexOf(listed, host.Thumbprint))
+                Dim documents = ListTests.Ids(xml, "Document")
                 For Each cert As X509Certificate2 In added
-                    Assert.Equal("", Attribute(doc, $"/Certificates/Certificate[@Thumbprint='{cert.Thumbprint}']/@Document"))
+                    Assert.Equal("", documents(Array.IndexOf(listed, cert.Thumbprint)))
                 Next
             Finally
                 store.RemoveRange(added)
