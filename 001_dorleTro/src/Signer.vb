@@ -478,7 +478,6 @@ Public Class Signer
             If resultMsg <> "" Then resultMsg = "Não foi possível concluir a assinatura." & vbNewLine & vbNewLine & resultMsg
             StatusMsg = resultMsg
         End If
-        Finished = True
         Success = isSuccess
         If isSuccess Then
             Signature = resultMsg
@@ -508,6 +507,8 @@ Public Class Signer
             SignatureDate = #1/1/1000#
             ErrorMsg = resultMsg
         End If
+        ' Finished is set last, so a poller that sees it reads the final results.
+        Finished = True
         signerCertificate = Nothing
     End Sub
     ''' <summary>
@@ -1140,6 +1141,8 @@ Public Class Signer
                 Catch ex As Exception
                     If asnValue = "" Then asnValue = "Undefined"
                     xmlData = "---read-error---"
+                    ' A failed read leaves the reader on the element, so it is skipped here.
+                    asnReader.ReadEncodedValue()
                 End Try
                 If asnValue <> "" Then
                     newValueNode = xmlDoc.CreateElement(asnValue)
@@ -1179,6 +1182,13 @@ Public Class Signer
                     ' True verifies only the token signature, not the timestamp server's chain. A
                     ' failure reaches the catch and gives Status 0.
                     csSigned.CheckSignature(True)
+                    ' The token's message imprint must be the hash of this signer's signature value;
+                    ' a token taken from another signature fails the same way.
+                    Dim tokenInfo As Rfc3161TimestampTokenInfo = Nothing
+                    If Not Rfc3161TimestampTokenInfo.TryDecode(csSigned.ContentInfo.Content, tokenInfo, Nothing) OrElse
+                        Not tokenInfo.GetMessageHash().ToArray().SequenceEqual(CryptographicOperations.HashData(HashAlgorithmName.FromOid(tokenInfo.HashAlgorithmId.Value), sourceSignerInfo.GetSignature())) Then
+                        Throw New CryptographicException("O carimbo de tempo não corresponde à assinatura.")
+                    End If
                     If csSigned.SignerInfos.Count > 0 Then
                         xma = xmlDoc.CreateAttribute("Signer")
                         xma.Value = csSigned.SignerInfos(0).Certificate.GetNameInfo(X509NameType.SimpleName, False)
@@ -1263,23 +1273,23 @@ Public Class Signer
         On Error Resume Next
         Kill(zipFileName)
         On Error GoTo 0
-        Dim zipfile As New Ionic.Zip.ZipFile(zipFileName, System.Text.Encoding.UTF8)
+        Using zipfile As New Ionic.Zip.ZipFile(zipFileName, System.Text.Encoding.UTF8)
 #Disable Warning IDE0071, BC42016, BC42024
-        If zipfile.Entries.Count > 0 Then
-            zipfile.RemoveEntries(zipfile.Entries)
-        End If
+            If zipfile.Entries.Count > 0 Then
+                zipfile.RemoveEntries(zipfile.Entries)
+            End If
 #Enable Warning IDE0071, BC42016, BC42024
-        ' DotNetZip applies Password and Encryption to entries added after they are set, so both
-        ' are set before each AddEntry.
-        zipfile.Encryption = Ionic.Zip.EncryptionAlgorithm.WinZipAes256
-        zipfile.Password = pwd
-        zipfile.AddEntry(contentFileName, bytesData)
-        zipfile.Password = pwd
-        zipfile.AddEntry(contentFileName & ".p7s", Convert.FromBase64String(signature))
-        ' Zip64 is used only when sizes require it.
-        zipfile.UseZip64WhenSaving = Ionic.Zip.Zip64Option.AsNecessary
-        zipfile.Save(zipFileName)
-        zipfile.Dispose()
+            ' DotNetZip applies Password and Encryption to entries added after they are set, so both
+            ' are set before each AddEntry.
+            zipfile.Encryption = Ionic.Zip.EncryptionAlgorithm.WinZipAes256
+            zipfile.Password = pwd
+            zipfile.AddEntry(contentFileName, bytesData)
+            zipfile.Password = pwd
+            zipfile.AddEntry(contentFileName & ".p7s", Convert.FromBase64String(signature))
+            ' Zip64 is used only when sizes require it.
+            zipfile.UseZip64WhenSaving = Ionic.Zip.Zip64Option.AsNecessary
+            zipfile.Save(zipFileName)
+        End Using
     End Sub
     ''' <summary>
     ''' Transformação canônica exclusiva (Exclusive Canonicalization 1.0) conforme definido em
@@ -1599,7 +1609,7 @@ Public Class Signer
         SignatureCheckStatus = 2
         SignatureCheckInfo = ""
         isValid = Await Task.Run(Function() CAdES_CheckSignature(bytesData, signature, certificate, signInfo))
-        SignatureCheckStatus = IIf(isValid, 1, 0)
         SignatureCheckInfo = signInfo
+        SignatureCheckStatus = IIf(isValid, 1, 0)
     End Sub
 End Class

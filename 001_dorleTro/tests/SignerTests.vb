@@ -72,6 +72,32 @@ Public Class SignerTests
     End Sub
 
     <Fact>
+    Public Sub GetCertificatesListsACertificateWhoseHolderDataBreaksItsCharacterSet()
+        ' A subject alternative name whose PrintableString holds an "@", which that type does not allow.
+        Dim san As New AsnWriter(AsnEncodingRules.DER)
+        san.PushSequence()
+        san.PushSequence(New Asn1Tag(TagClass.ContextSpecific, 0, True))
+        san.WriteObjectIdentifier("2.16.76.1.4.2.2.2")
+        san.PushSequence(New Asn1Tag(TagClass.ContextSpecific, 0, True))
+        san.WriteEncodedValue(New Byte() {&H13, 3, &H53, &H50, &H40})
+        san.PopSequence(New Asn1Tag(TagClass.ContextSpecific, 0, True))
+        san.PopSequence(New Asn1Tag(TagClass.ContextSpecific, 0, True))
+        san.PopSequence()
+        Dim cert = SelfSignedSigner("SAN ILEGIVEL " & Guid.NewGuid().ToString("N"), New X509Extension("2.5.29.17", san.Encode(), False))
+        Using store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
+            store.Open(OpenFlags.ReadWrite)
+            store.Add(cert)
+            Try
+                Dim listing = Task.Run(Function() signer.GetCertificates())
+                Assert.True(listing.Wait(TimeSpan.FromSeconds(10)))
+                Assert.Contains(cert.Thumbprint, ListTests.Ids(listing.Result, "Thumbprint"))
+            Finally
+                store.Remove(cert)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ShowCertificateReturnsAtOnceWithoutWindows()
         signer.ShowCertificate(host.Thumbprint, 1)
     End Sub
@@ -167,6 +193,16 @@ Public Class SignerTests
         Assert.Equal("1", Attribute(info, "/Signatures/Signature/Timestamp/@Status"))
         Assert.Equal("Carimbo do Tempo (stand-in)", Attribute(info, "/Signatures/Signature/Timestamp/@Signer"))
         Assert.True(IsDate(Attribute(info, "/Signatures/Signature/Timestamp/@Date")))
+        ' The token, moved onto another signature, does not stamp that one.
+        Dim stamped As New SignedCms
+        stamped.Decode(Convert.FromBase64String(signer.SignSignature()))
+        Assert.True(Sign(X509IncludeOption.EndCertOnly, False, signer.GetPoliciesList()(0).XMLDefinition), signer.SignErrorMsg())
+        Dim other As New SignedCms
+        other.Decode(Convert.FromBase64String(signer.SignSignature()))
+        other.SignerInfos(0).AddUnsignedAttribute(stamped.SignerInfos(0).UnsignedAttributes(0).Values(0))
+        Assert.True(Check(Nothing, Convert.ToBase64String(other.Encode()), "", info))
+        Assert.Equal("0", Attribute(info, "/Signatures/Signature/Timestamp/@Status"))
+        Assert.Null(Attribute(info, "/Signatures/Signature/Timestamp/@Date"))
     End Sub
 
     <Fact>
@@ -251,11 +287,12 @@ Public Class SignerTests
         End Using
     End Sub
 
-    ''' <summary>A self-signed certificate with the signing key usages and no holder data, its key kept.</summary>
-    Private Shared Function SelfSignedSigner(name As String) As X509Certificate2
+    ''' <summary>A self-signed certificate with the signing key usages, holder data only in the extension given, its key kept.</summary>
+    Private Shared Function SelfSignedSigner(name As String, Optional extension As X509Extension = Nothing) As X509Certificate2
         Using key = RSA.Create(2048)
             Dim request As New CertificateRequest("CN=" & name, key, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
             request.CertificateExtensions.Add(New X509KeyUsageExtension(X509KeyUsageFlags.DigitalSignature Or X509KeyUsageFlags.NonRepudiation, True))
+            If extension IsNot Nothing Then request.CertificateExtensions.Add(extension)
             Dim created = request.CreateSelfSigned(DateTimeOffset.Now.AddDays(-1), DateTimeOffset.Now.AddDays(1))
             Return X509CertificateLoader.LoadPkcs12(created.Export(X509ContentType.Pkcs12), Nothing, X509KeyStorageFlags.PersistKeySet)
         End Using
