@@ -115,8 +115,8 @@ Partial Public Class SyncDb
                             ' Merges into an existing entry for the table instead of adding a
                             ' duplicate key.
                             If download.TryGetValue(table, uptab) Then
-                                For Each item In syncidT
-                                    uptab.Add(item.Key, item.Value)
+                                For Each item In syncidT.ToList()
+                                    uptab.TryAdd(item.Key, item.Value)
                                     syncidT.Remove(item.Key)
                                 Next
                                 syncidT.Clear()

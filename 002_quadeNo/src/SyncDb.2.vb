@@ -132,7 +132,7 @@ Partial Public Class SyncDb
         Private Function CloneRequest(request As HttpRequestMessage) As HttpRequestMessage
             ' Cuidar para para alterar o algo caso o request seja atualizado
 
-            Dim url As String = request.RequestUri.AbsolutePath
+            Dim url As String = request.RequestUri.PathAndQuery
 
             ' Remove o versionamento da url (/v1/teste-path)
             url = url.Substring(url.IndexOf("/v" & gVersionAPI & "/") + Len("/v" & gVersionAPI))
@@ -142,8 +142,9 @@ Partial Public Class SyncDb
             End If
 
             ' The URL is rebuilt against the current base address, so a retry after gUrlIndex
-            ' changes goes to another server. Only the method, path and content carry over,
-            ' and the content object is shared with the original.
+            ' changes goes to another server. Only the method, path, query and content carry over
+            ' (ProcessRequest sets the headers again on each try), and the content object is
+            ' shared with the original.
             Dim urlBuilder As New UriBuilder(gUrl(gUrlIndex) + "/v" & gVersionAPI & url)
             Dim request_ = New HttpRequestMessage(request.Method, urlBuilder.Uri)
 

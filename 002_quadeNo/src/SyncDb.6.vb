@@ -41,8 +41,8 @@ Partial Public Class SyncDb
     Shared DbTypes As New Dictionary(Of String, String) From {
       {"smallint", "number"}, {"integer", "number"}, {"bigint", "number"}, {"decimal", "number"}, {"numeric", "number"}, {"real", "number"},
       {"double precision", "number"}, {"smallserial", "number"}, {"serial", "number"}, {"bigserial", "number"},
-      {"timestamp", "date"}, {"timestamp with time zone", "date"}, {"timestamp without time zone", "date"}, {"time", "date"}, {"time with time zone", "date"}, {"time without time zone", "date"},
-      {"date", "date"}, {"interval", "date"}
+      {"timestamp", "date"}, {"timestamp with time zone", "date"}, {"timestamp without time zone", "date"}, {"time", "time"}, {"time with time zone", "date"}, {"time without time zone", "time"},
+      {"date", "date"}, {"interval", "time"}
     }
 
     Shared ReadOnly DbStructFldRelation As New Dictionary(Of String, String) From {
@@ -86,9 +86,12 @@ Partial Public Class SyncDb
 
     Private Shared Sub ProcessFieldValueAction(values As Dictionary(Of String, Object), item As JsonProperty, action As String)
       If action = "date" Then
-        ' GetDateTime cannot parse the all-zero date, so it is mapped to 1000-01-01 instead.
+        ' GetDateTime cannot parse the all-zero date, so it is mapped to 1000-01-01 instead. A
+        ' JSON null is stored as an empty (NULL) date.
         If item.Value.GetRawText() = """0000-00-00T00:00:00""" Then
           values(item.Name) = #1/1/1000#
+        ElseIf item.Value.ValueKind = JsonValueKind.Null Then
+          values(item.Name) = DBNull.Value
         Else
           values(item.Name) = item.Value.GetDateTime()
         End If
@@ -100,6 +103,9 @@ Partial Public Class SyncDb
           ' rather than a Decimal.
           values(item.Name) = Val(item.Value.GetString())
         End If
+      ElseIf action = "time" Then
+        ' A time of day or an interval, such as "10:30:00" or "1.02:00:00"; null stays empty.
+        values(item.Name) = If(item.Value.ValueKind = JsonValueKind.Null, CObj(DBNull.Value), TimeSpan.Parse(item.Value.GetString()))
       ElseIf action = "skip" Then
       End If
     End Sub
@@ -117,13 +123,14 @@ Partial Public Class SyncDb
 
     Private Sub LoadDbStructure(ByVal reader As NpgsqlDataReader)
       Dim Act As String = ""
+      ' A reload, after the database version changed, replaces the entries already read.
       If DbTypes.TryGetValue(reader.GetString(2), Act) Then
-        DbStructFldCheck.Add(reader.GetString(0) & "." & reader.GetString(1), Act)
+        DbStructFldCheck(reader.GetString(0) & "." & reader.GetString(1)) = Act
       End If
       If Not reader.IsDBNull(3) Then
         ' A column whose default draws from a sequence is recorded as its table's counter.
         If Mid(reader.GetString(3), 1, 8) = "nextval(" Then
-          DbStructFldCount.Add(reader.GetString(0), reader.GetString(1))
+          DbStructFldCount(reader.GetString(0)) = reader.GetString(1)
         End If
       End If
     End Sub

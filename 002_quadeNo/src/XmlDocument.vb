@@ -289,8 +289,9 @@ Public Class XmlDocument
         If (VarType(Nodes) And vbArray) = vbArray Then
             myString = Space(5120)
             hString = StrPtr(myString)
-            dString = StrPtr("\") : dLength = System.Text.Encoding.ASCII.GetBytes("\").Length : sepLength = Len("\")
-            braceLength = System.Text.Encoding.ASCII.GetBytes("{}").Length
+            ' Strings hold two bytes a character, so byte counts come from UTF-16.
+            dString = StrPtr("\") : dLength = System.Text.Encoding.Unicode.GetBytes("\").Length : sepLength = Len("\")
+            braceLength = System.Text.Encoding.Unicode.GetBytes("{}").Length
             Total = 0
             For Increment = LBound(Nodes) To UBound(Nodes)
                 ' A separator is written only once something has been counted, so there is none
@@ -301,7 +302,7 @@ Public Class XmlDocument
                     Total = Total + sepLength
                 End If
                 Node = Nodes(Increment)
-                nodeBytes = System.Text.Encoding.ASCII.GetBytes(Node).Length
+                nodeBytes = System.Text.Encoding.Unicode.GetBytes(Node).Length
                 nodeLength = Len(Node)
                 If VarType(Nodes(Increment)) = vbString Then
                     Call CopyMemory(hString, StrPtr(Node), nodeBytes)
@@ -317,6 +318,10 @@ Public Class XmlDocument
             ' Total counts characters written, and Left trims the unused tail of the
             ' 5120-character buffer.
             NodePath = Left(myString, Total)
+            For Each pinned In pinnedStrings
+                pinned.Free()
+            Next
+            pinnedStrings.Clear()
         ElseIf VarType(Nodes) = vbInteger Then
             NodePath = "{" & Nodes & "}"
         Else
@@ -324,11 +329,16 @@ Public Class XmlDocument
         End If
     End Function
     ''' <summary>
+    ''' Handles that StrPtr pinned, freed by NodePath once it has copied from them.
+    ''' </summary>
+    Private ReadOnly pinnedStrings As New List(Of System.Runtime.InteropServices.GCHandle)
+    ''' <summary>
     ''' Pins the string so its address stays fixed while CopyMemory reads from it.
     ''' </summary>
     Private Function StrPtr(ByVal myString As String) As Integer
-        StrPtr = Val(System.Runtime.InteropServices.GCHandle.Alloc( _
-            myString, System.Runtime.InteropServices.GCHandleType.Pinned).AddrOfPinnedObject.ToString)
+        pinnedStrings.Add(System.Runtime.InteropServices.GCHandle.Alloc( _
+            myString, System.Runtime.InteropServices.GCHandleType.Pinned))
+        StrPtr = Val(pinnedStrings(pinnedStrings.Count - 1).AddrOfPinnedObject.ToString)
     End Function
 
 End Class

@@ -110,7 +110,11 @@ Public Class XmlEncoder
         Dim sz As Integer
         Dim n As Integer
         xmlpPrepare()
-        xmlpLoadBinary(FileName)
+        ' Nothing loaded (a missing or unreadable file) is a failure, not an empty result.
+        If xmlpLoadBinary(FileName) <= 0 Then
+            xmlpTerminate()
+            Return False
+        End If
         sz = xmlpEncode(Method)
         T = Space(sz)
         n = xmlpReadTextChunck(0, sz, T)

@@ -481,97 +481,103 @@ Public Class frmMain
         Dim ErrorText As String
         Me.syncing = True
         ' The blink runs alongside the sync without being awaited. It stops when
-        ' TrayIconAnimateFinish clears its flag.
-        Task.Run(AddressOf Me.TrayIconAnimateStart)
+        ' TrayIconAnimateFinish clears its flag, which it has set before this call returns; it runs
+        ' on this (the UI) thread.
+        Dim blink = Me.TrayIconAnimateStart()
 
-        For Each CurrentDb In Me.localDbConfig
+        Try
+            For Each CurrentDb In Me.localDbConfig
 
-            SaveLog("Base: " & CurrentDb.description)
+                SaveLog("Base: " & CurrentDb.description)
 
-            ' A database is skipped until its last tick plus its delay has passed. configDelay
-            ' overrides the per-database syncTickDelay when nonzero. For example, with a 60 s
-            ' delay, a database last ticked 30 s ago is skipped.
-            If Not (DateAdd(DateInterval.Second, IIf(Me.configDelay = 0, CurrentDb.syncTickDelay, Me.configDelay), CurrentDb.syncLastTick) > Now) Then
+                ' A database is skipped until its last tick plus its delay has passed. configDelay
+                ' overrides the per-database syncTickDelay when nonzero. For example, with a 60 s
+                ' delay, a database last ticked 30 s ago is skipped.
+                If Not (DateAdd(DateInterval.Second, IIf(Me.configDelay = 0, CurrentDb.syncTickDelay, Me.configDelay), CurrentDb.syncLastTick) > Now) Then
 
-                Try
-                    Me.UpdateGrid(CurrentDb.id, CurrentDb.description, Nothing, "Sincronizando agendas...", 1, "")
+                    Try
+                        Me.UpdateGrid(CurrentDb.id, CurrentDb.description, Nothing, "Sincronizando agendas...", 1, "")
 
-                    SyncResults = Await CurrentDb.syncDbOBj.SyncStart
+                        SyncResults = Await CurrentDb.syncDbOBj.SyncStart
 
-                    SyncSucceeded = False
+                        SyncSucceeded = False
 
-                    ' 200, 202 and 203 count as success. 204, 501, 503 and 504 use the mapped
-                    ' text. 599 shows the raw status text. Anything else gets the generic 999
-                    ' message.
-                    Select Case CurrentDb.syncDbOBj.SyncStatusNumber
-                        Case 200, 202, 203
-                            SyncSucceeded = True
-                            ErrorText = ""
-                        Case 204, 501, 503, 504
-                            ErrorText = gErrorMsgUser(CurrentDb.syncDbOBj.SyncStatusNumber)
-                        Case 599
-                            ErrorText = "Erro: " & vbCrLf & CurrentDb.syncDbOBj.SyncStatus
-                        Case Else
-                            ErrorText = gErrorMsgUser(999)
-                    End Select
+                        ' 200, 202 and 203 count as success. 204, 501, 503 and 504 use the mapped
+                        ' text. 599 shows the raw status text. Anything else gets the generic 999
+                        ' message.
+                        Select Case CurrentDb.syncDbOBj.SyncStatusNumber
+                            Case 200, 202, 203
+                                SyncSucceeded = True
+                                ErrorText = ""
+                            Case 204, 501, 503, 504
+                                ErrorText = gErrorMsgUser(CurrentDb.syncDbOBj.SyncStatusNumber)
+                            Case 599
+                                ErrorText = "Erro: " & vbCrLf & CurrentDb.syncDbOBj.SyncStatus
+                            Case Else
+                                ErrorText = gErrorMsgUser(999)
+                        End Select
 
-                    SaveLog("Status: " & CurrentDb.syncDbOBj.SyncStatusNumber)
-                    SaveLog("Success: " & SyncSucceeded)
-                    If Not SyncSucceeded Then SaveLog("Error: " & ErrorText)
-                Catch ex As Exception
-                    SaveLog("Error: " & ex.Message)
-                    SyncSucceeded = False
-                    ErrorText = "Erro: " & vbCrLf & ex.Message
-                End Try
+                        SaveLog("Status: " & CurrentDb.syncDbOBj.SyncStatusNumber)
+                        SaveLog("Success: " & SyncSucceeded)
+                        If Not SyncSucceeded Then SaveLog("Error: " & ErrorText)
+                    Catch ex As Exception
+                        SaveLog("Error: " & ex.Message)
+                        SyncSucceeded = False
+                        ErrorText = "Erro: " & vbCrLf & ex.Message
+                    End Try
 
-                Await Task.Delay(1000)
+                    Await Task.Delay(1000)
 
-                If SyncSucceeded Then
-                    ' Update DB
-                    CurrentDb.syncLastSync = New DateTime(1000, 1, 1)
-                    If SyncResults.ContainsKey("dateLastOkSync") Then
-                        If IsDate(SyncResults.Item("dateLastOkSync")) Then
-                            Dim LastSync As DateTime = Convert.ToDateTime(SyncResults.Item("dateLastOkSync"))
-                            ' The server date is treated as UTC and shown in local time.
-                            LastSync = DateTime.SpecifyKind(LastSync, DateTimeKind.Utc)
-                            CurrentDb.syncLastSync = LastSync.ToLocalTime()
-                        End If
-                    End If
-                    If SyncResults.ContainsKey("delay") Then
-                        ' A delay of 0, or one that is not numeric, is ignored so the current
-                        ' interval is kept.
-                        If Val(SyncResults.Item("delay")) <> CurrentDb.syncTickDelay And Val(SyncResults.Item("delay")) <> 0 Then
-                            CurrentDb.syncTickDelay = SyncResults.Item("delay")
-                        End If
-                    End If
-                    If SyncResults.ContainsKey("disableauto") Then
-                        If Val(SyncResults.Item("disableauto")) <> Me.configDisableAuto Then
-                            ' The new value is persisted before it is applied. If saving fails,
-                            ' the old mode stays.
-                            If SaveConfigParam("LSYN_AUTOFF", SyncResults.Item("disableauto")) Then
-                                Me.configDisableAuto = SyncResults.Item("disableauto")
+                    If SyncSucceeded Then
+                        ' Update DB
+                        CurrentDb.syncLastSync = New DateTime(1000, 1, 1)
+                        If SyncResults.ContainsKey("dateLastOkSync") Then
+                            If IsDate(SyncResults.Item("dateLastOkSync")) Then
+                                Dim LastSync As DateTime = Convert.ToDateTime(SyncResults.Item("dateLastOkSync"))
+                                ' The server date is treated as UTC and shown in local time.
+                                LastSync = DateTime.SpecifyKind(LastSync, DateTimeKind.Utc)
+                                CurrentDb.syncLastSync = LastSync.ToLocalTime()
                             End If
                         End If
-                    End If
+                        If SyncResults.ContainsKey("delay") Then
+                            ' A delay of 0, or one that is not numeric, is ignored so the current
+                            ' interval is kept.
+                            If Val(SyncResults.Item("delay")) <> CurrentDb.syncTickDelay And Val(SyncResults.Item("delay")) <> 0 Then
+                                CurrentDb.syncTickDelay = SyncResults.Item("delay")
+                            End If
+                        End If
+                        If SyncResults.ContainsKey("disableauto") Then
+                            If Val(SyncResults.Item("disableauto")) <> Me.configDisableAuto Then
+                                ' The new value is persisted before it is applied. If saving fails,
+                                ' the old mode stays.
+                                If SaveConfigParam("LSYN_AUTOFF", SyncResults.Item("disableauto")) Then
+                                    Me.configDisableAuto = SyncResults.Item("disableauto")
+                                End If
+                            End If
+                        End If
 
-                    Me.UpdateGrid(CurrentDb.id, CurrentDb.description, IIf(CurrentDb.syncLastSync = New DateTime(1000, 1, 1), Nothing, FormatDateTime(CurrentDb.syncLastSync)), "Agendas sincronizadas", 0, "")
+                        Me.UpdateGrid(CurrentDb.id, CurrentDb.description, IIf(CurrentDb.syncLastSync = New DateTime(1000, 1, 1), Nothing, FormatDateTime(CurrentDb.syncLastSync)), "Agendas sincronizadas", 0, "")
+                    Else
+                        Me.UpdateGrid(CurrentDb.id, CurrentDb.description, Nothing, "Erro ao sincronizar", 2, ErrorText)
+
+                        ' A balloon is shown only while the form is hidden and the option is nonzero.
+                        If Me.configNotifyOnError And (Not Me.Visible) Then
+                            TrayNotifyIcon.ShowBalloonTip(20, CurrentDb.description, ErrorText, ToolTipIcon.Error)
+                        End If
+                    End If
+                    ' Update Tick
+                    CurrentDb.syncLastTick = Now
+
                 Else
-                    Me.UpdateGrid(CurrentDb.id, CurrentDb.description, Nothing, "Erro ao sincronizar", 2, ErrorText)
-
-                    ' A balloon is shown only while the form is hidden and the option is nonzero.
-                    If Me.configNotifyOnError And (Not Me.Visible) Then
-                        TrayNotifyIcon.ShowBalloonTip(20, CurrentDb.description, ErrorText, ToolTipIcon.Error)
-                    End If
+                    SaveLog("Tick skip")
                 End If
-                ' Update Tick
-                CurrentDb.syncLastTick = Now
 
-            Else
-                SaveLog("Tick skip")
-            End If
-
-            SaveLog("")
-        Next
+                SaveLog("")
+            Next
+        Catch ex As Exception
+            ' An error past a database's own Try ends this pass, not the sync loop.
+            SaveLog("Error: " & ex.Message)
+        End Try
 
         ' syncing is cleared last so the Start loop and btnSync cannot begin a new pass early.
         Me.TrayIconAnimateFinish()

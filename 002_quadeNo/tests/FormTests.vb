@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Npgsql
 Imports System.Windows.Forms
 
 ''' <summary>
@@ -103,5 +104,33 @@ Public Class FormTests
         button.PerformClick()
         PumpUntil(Function() CStr(grid.Rows(0).Cells(2).Value) = "Erro ao sincronizar")
         Quit(f)
+    End Sub
+
+    Private Shared Sub Exec(sql As String, ParamArray values() As String)
+        Using c As New NpgsqlConnection(ConnectionString)
+            c.Open()
+            Using cmd As New NpgsqlCommand(sql, c)
+                For i = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue("p" & i, values(i))
+                Next
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ASettingThatFailsToConvertEndsThePassButNotTheSyncLoop()
+        ' A pass that is not due yet (203) hands back the stored delay, here one too large for the database's delay.
+        Exec("INSERT INTO ""HiDbProperties"" (""PropertyName"", ""PropertyValue"") VALUES ('CxSyncLastSyncOk', @p0), ('CxSyncDelay', @p1)", DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ss"), "3000000000")
+        Try
+            File.WriteAllText(ConfigFile, "LSYN_LG=1" & vbLf & "LSYN_DELAY=1" & vbLf & "DB=9|Clinica|60|" & ConnectionString & vbLf)
+            Dim f = Start()
+            Dim logName As String = GetPrivate(f, "logFileName")
+            PumpUntil(Function() File.Exists(logName) AndAlso Text.RegularExpressions.Regex.Matches(File.ReadAllText(logName), "Base: Clinica").Count >= 2)
+            Assert.Contains("Status: 203", File.ReadAllText(logName))
+            Quit(f)
+        Finally
+            Exec("DELETE FROM ""HiDbProperties"" WHERE ""PropertyName"" IN ('CxSyncLastSyncOk', 'CxSyncDelay')")
+        End Try
     End Sub
 End Class

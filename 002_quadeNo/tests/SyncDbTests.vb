@@ -109,6 +109,25 @@ Public Class SyncDbTests
         Assert.Equal("b1", after("Comp_tx_Descricao"))
     End Function
 
+    <Fact>
+    Public Async Function AfterAVersionChangeTheStructureReloadsAndTimesAndNullDatesAreSaved() As Task
+        Dim s = Await OpenSyncDb()
+        Dim db = GetPrivate(s, "Db")
+        Dim hiDb = GetPrivate(s, "HiDb")
+        ' The clinic program adds a time and an interval column and raises the database version.
+        Await db.ExecQueryUpdate(db.NewQuery("ALTER TABLE ""Compromissos"" ADD COLUMN IF NOT EXISTS ""Comp_hr_Hora"" time, ADD COLUMN IF NOT EXISTS ""Comp_hr_Duracao"" interval"))
+        Assert.True(Await hiDb.SetHiDbProperty("sxVersionX", CStr(Val(Await hiDb.GetHiDbProperty("sxVersionX", False)) + 1)))
+        Await hiDb.CheckDbStruct()
+        Assert.Equal(0, s.SyncStatusNumber)
+
+        Dim syncId = "C" & Guid.NewGuid().ToString("N").Substring(0, 10)
+        Await CallPrivate(s, "SaveRecord", "Compromissos", JsonDocument.Parse("{""SyncID"":""" & syncId & """,""Version"":""t1"",""Comp_dt_DataHora"":null,""Comp_hr_Hora"":""10:30:00"",""Comp_hr_Duracao"":""1.02:00:00""}").RootElement, "")
+        Dim row As Dictionary(Of String, Object) = Await db.ExecQueryDic(QueryBySyncId(db, syncId))
+        Assert.Equal(DBNull.Value, row("Comp_dt_DataHora"))
+        Assert.Equal(New TimeSpan(10, 30, 0), row("Comp_hr_Hora"))
+        Assert.Equal(New TimeSpan(1, 2, 0, 0), row("Comp_hr_Duracao"))
+    End Function
+
     Private Shared Function QueryBySyncId(db As Object, syncId As String) As Object
         Dim cmd = db.NewQuery("SELECT * FROM ""Compromissos"" WHERE ""Fld1"" = @syncid")
         cmd.Parameters.AddWithValue("syncid", syncId)

@@ -191,4 +191,31 @@ Public Class SyncTests
         Assert.False(Await CallPrivate(sync, "SyncResetLastID", "Sch_Extend", "EX1", Md5("s0")))
         Assert.True(Await CallPrivate(sync, "SyncResetLastID", "Sch_Extend", "EX1", Md5("s1")))
     End Function
+
+    <Fact>
+    Public Async Function AnAgendaHashedTwiceIntoOneDownloadMapIsMerged() As Task
+        Assert.True(Await GetPrivate(sync, "Db").Open())
+        Await GetPrivate(sync, "HiDb").CheckDbStruct()
+        Dim download As New Dictionary(Of String, Dictionary(Of String, String))
+        Dim agenda As New KeyValuePair(Of Integer, String)(1, "AGENDA1")
+        Await CallPrivate(sync, "SyncCheckSyncIDHash", agenda, download)
+        Await CallPrivate(sync, "SyncCheckSyncIDHash", agenda, download)
+        Assert.True(sync.SyncStatusNumber = 0, sync.SyncStatus)
+        Assert.Equal(Md5("s1"), download("Pacientes")("PA1"))
+    End Function
+
+    <Fact>
+    Public Async Function ARetryOnTheNextAddressKeepsTheQuery() As Task
+        ' As when LSYN_URL does not answer and the next address does.
+        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim refused = $"http://127.0.0.1:{CType(probe.LocalEndpoint, IPEndPoint).Port}"
+        probe.Stop()
+        Dim failover As New SyncDb(New KeyValuePair(Of String, String)("quadeNo", "1.0"), dbConnection, refused)
+        GetPrivate(failover, "Rest").UrlAdd(url)
+        Assert.True(Await GetPrivate(failover, "Db").Open())
+        Dim res = Await GetPrivate(failover, "Rest").GetJson("/sync/agenda/AGENDA1/getCompromissoHash?start=0&end=7")
+        Dim co1 As JsonElement
+        Assert.True(res.Json.RootElement.GetProperty("tables").GetProperty("Compromissos").TryGetProperty("CO1", co1))
+    End Function
 End Class
