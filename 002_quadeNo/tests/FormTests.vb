@@ -1,5 +1,4 @@
 Imports System.IO
-Imports Npgsql
 Imports System.Windows.Forms
 
 ''' <summary>
@@ -106,22 +105,10 @@ Public Class FormTests
         Quit(f)
     End Sub
 
-    Private Shared Sub Exec(sql As String, ParamArray values() As String)
-        Using c As New NpgsqlConnection(ConnectionString)
-            c.Open()
-            Using cmd As New NpgsqlCommand(sql, c)
-                For i = 0 To values.Length - 1
-                    cmd.Parameters.AddWithValue("p" & i, values(i))
-                Next
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
-    End Sub
-
     <Fact>
     Public Sub ASettingThatFailsToConvertEndsThePassButNotTheSyncLoop()
         ' A pass that is not due yet (203) hands back the stored delay, here one too large for the database's delay.
-        Exec("INSERT INTO ""HiDbProperties"" (""PropertyName"", ""PropertyValue"") VALUES ('CxSyncLastSyncOk', @p0), ('CxSyncDelay', @p1)", DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ss"), "3000000000")
+        ExecSql(ConnectionString, "INSERT INTO ""HiDbProperties"" (""PropertyName"", ""PropertyValue"") VALUES ('CxSyncLastSyncOk', @p0), ('CxSyncDelay', @p1)", DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ss"), "3000000000")
         Try
             File.WriteAllText(ConfigFile, "LSYN_LG=1" & vbLf & "LSYN_DELAY=1" & vbLf & "DB=9|Clinica|60|" & ConnectionString & vbLf)
             Dim f = Start()
@@ -130,7 +117,7 @@ Public Class FormTests
             Assert.Contains("Status: 203", File.ReadAllText(logName))
             Quit(f)
         Finally
-            Exec("DELETE FROM ""HiDbProperties"" WHERE ""PropertyName"" IN ('CxSyncLastSyncOk', 'CxSyncDelay')")
+            ExecSql(ConnectionString, "DELETE FROM ""HiDbProperties"" WHERE ""PropertyName"" IN ('CxSyncLastSyncOk', 'CxSyncDelay')")
         End Try
     End Sub
 End Class

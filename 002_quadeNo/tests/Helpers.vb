@@ -17,6 +17,19 @@ Public Module Helpers
         End Get
     End Property
 
+    ''' <summary>Runs SQL on the given database, as the clinic program would; args are @p0, @p1...</summary>
+    Public Sub ExecSql(connection As String, sql As String, ParamArray args() As Object)
+        Using c As New Npgsql.NpgsqlConnection(connection)
+            c.Open()
+            Using cmd As New Npgsql.NpgsqlCommand(sql, c)
+                For i = 0 To args.Length - 1
+                    cmd.Parameters.AddWithValue("p" & i, args(i))
+                Next
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
     Public Function NewPrivate(owner As Type, name As String, ParamArray args() As Object) As Object
         Return Activator.CreateInstance(owner.GetNestedType(name, BindingFlags.NonPublic), args)
     End Function

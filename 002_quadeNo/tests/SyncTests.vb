@@ -36,10 +36,7 @@ Public Class SyncTests
         End Using
         NpgsqlConnection.ClearAllPools()
         Exec(File.ReadAllText(Path.Combine(Root, "stubs", "clinic-db", "schema.sql")))
-        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port = FreePort()
         server = Process.Start(New ProcessStartInfo("dotnet", $"""{Path.Combine(Root, "stubs", "SyncServer", "bin", "Debug", "net10.0", "SyncServer.dll")}"" {port}") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         server.StandardOutput.ReadLine()
         url = $"http://127.0.0.1:{port}"
@@ -47,22 +44,22 @@ Public Class SyncTests
         sync = New SyncDb(New KeyValuePair(Of String, String)("quadeNo", "1.0"), dbConnection, url)
     End Sub
 
+    ''' <summary>A port on 127.0.0.1 that nothing listens on.</summary>
+    Private Shared Function FreePort() As Integer
+        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         server.Kill()
         server.WaitForExit()
     End Sub
 
-    ''' <summary>Runs SQL on the clinic database, as the clinic program would; args are @p0, @p1...</summary>
+    ''' <summary>Runs SQL on this test's clinic database (ExecSql).</summary>
     Private Sub Exec(sql As String, ParamArray args() As Object)
-        Using c As New NpgsqlConnection(dbConnection)
-            c.Open()
-            Using cmd As New NpgsqlCommand(sql, c)
-                For i = 0 To args.Length - 1
-                    cmd.Parameters.AddWithValue("p" & i, args(i))
-                Next
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
+        ExecSql(dbConnection, sql, args)
     End Sub
 
     Private Function Local(table As String, syncId As String) As Dictionary(Of String, Object)
@@ -207,11 +204,7 @@ Public Class SyncTests
     <Fact>
     Public Async Function ARetryOnTheNextAddressKeepsTheQuery() As Task
         ' As when LSYN_URL does not answer and the next address does.
-        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim refused = $"http://127.0.0.1:{CType(probe.LocalEndpoint, IPEndPoint).Port}"
-        probe.Stop()
-        Dim failover As New SyncDb(New KeyValuePair(Of String, String)("quadeNo", "1.0"), dbConnection, refused)
+        Dim failover As New SyncDb(New KeyValuePair(Of String, String)("quadeNo", "1.0"), dbConnection, $"http://127.0.0.1:{FreePort()}")
         GetPrivate(failover, "Rest").UrlAdd(url)
         Assert.True(Await GetPrivate(failover, "Db").Open())
         Dim res = Await GetPrivate(failover, "Rest").GetJson("/sync/agenda/AGENDA1/getCompromissoHash?start=0&end=7")
