@@ -29,8 +29,8 @@ Class MyStringConversions
     ''' The high nibble comes first, so 0xA7 gives "a7", or "A7" when upper case is forced.
     ''' </summary>
     Private Shared Sub ByteToHexOctet(sb As Text.StringBuilder, b As Byte, forceUpperCase As Boolean)
-        sb.Append(ByteToHexChar(b >> 4 And Int("&hF"), forceUpperCase))
-        sb.Append(ByteToHexChar(b And Int("&hF"), forceUpperCase))
+        sb.Append(ByteToHexChar(b >> 4 And &HF, forceUpperCase))
+        sb.Append(ByteToHexChar(b And &HF, forceUpperCase))
     End Sub
 
     ''' <summary>

@@ -77,14 +77,14 @@ Public Class Signer
     Private Shared Function GetICPBrasilInfo(currentCertificate As X509Certificate2) As String
         Dim icpBR As String = ""
         Try
-            For Each currentCert In currentCertificate.Extensions
-                If currentCert.Oid.Value = "2.5.29.32" Then
-                    Dim c As New XmlDocument
-                    GetDERXML(currentCert.RawData, AsnEncodingRules.DER, c)
+            For Each extension In currentCertificate.Extensions
+                If extension.Oid.Value = "2.5.29.32" Then
+                    Dim policiesXml As New XmlDocument
+                    GetDERXML(extension.RawData, AsnEncodingRules.DER, policiesXml)
                     ' Each child of the outer SEQUENCE is one PolicyInformation whose first
                     ' element is the policy OID. The label comes from the OID prefix, so
                     ' 2.16.76.1.2.3.5 gives "ICP-Brasil A3".
-                    For Each n In c.ChildNodes(0).ChildNodes(0)
+                    For Each n In policiesXml.ChildNodes(0).ChildNodes(0)
                         If n.childnodes(0).name = [Enum].GetName(GetType(UniversalTagNumber), UniversalTagNumber.ObjectIdentifier) Then
                             If n.childnodes(0).innertext Like "2.16.76.1.2.1.*" Then
                                 icpBR = "ICP-Brasil A1"
@@ -193,25 +193,25 @@ Public Class Signer
     ''' <param name="PoliciesFileName">Arquivo xml com as configurações.</param>
     ''' <returns></returns>
     Public Function GetPolicies(Optional PoliciesFileName As String = "") As String Implements ISigner.GetPolicies
-        Dim policesInfo As ArrayList = GetPoliciesList(PoliciesFileName)
-        If policesInfo Is Nothing Then Return ""
+        Dim policiesInfo As ArrayList = GetPoliciesList(PoliciesFileName)
+        If policiesInfo Is Nothing Then Return ""
         Dim xmlDoc As New XmlDocument
         Dim lc As Long
         xmlDoc.AppendChild(xmlDoc.CreateElement("Policies"))
         Dim node As XmlNode, atr As XmlAttribute
-        For lc = 0 To policesInfo.Count - 1
+        For lc = 0 To policiesInfo.Count - 1
             node = xmlDoc.CreateElement("Policy")
             atr = xmlDoc.CreateAttribute("ID")
-            atr.Value = policesInfo(lc).ID
+            atr.Value = policiesInfo(lc).ID
             node.Attributes.Append(atr)
             atr = xmlDoc.CreateAttribute("Description")
-            atr.Value = policesInfo(lc).Description
+            atr.Value = policiesInfo(lc).Description
             node.Attributes.Append(atr)
             atr = xmlDoc.CreateAttribute("XMLDefinition")
-            atr.Value = policesInfo(lc).XMLDefinition
+            atr.Value = policiesInfo(lc).XMLDefinition
             node.Attributes.Append(atr)
             atr = xmlDoc.CreateAttribute("HashAlgorithm")
-            atr.Value = policesInfo(lc).HashAlgorithm
+            atr.Value = policiesInfo(lc).HashAlgorithm
             node.Attributes.Append(atr)
             xmlDoc.ChildNodes(0).AppendChild(node)
         Next
@@ -348,7 +348,7 @@ Public Class Signer
         ' SignatureDate. Both hold the moment this object was constructed.
         Dim signTime As New Pkcs9SigningTime
         Dim chainInfo As String = ""
-        Dim certVertification As Boolean
+        Dim certVerification As Boolean
         '
         Finished = False
         Signature = ""
@@ -369,12 +369,12 @@ Public Class Signer
                 certDescription = signerCertificate.GetNameInfo(X509NameType.SimpleName, False) & " [" & signerCertificate.GetNameInfo(X509NameType.SimpleName, True)
                 If chainCheck Then
                     StatusMsg = "Validando a cadeia de certificados: " & vbNewLine & certDescription & "]"
-                    certVertification = CheckCertificateChain(signerCertificate, chainInfo)
+                    certVerification = CheckCertificateChain(signerCertificate, chainInfo)
                 Else
-                    certVertification = True
+                    certVerification = True
                 End If
                 '
-                If certVertification Then
+                If certVerification Then
                     StatusMsg = "Preparando assinatura com o certificado: " & vbNewLine & certDescription & "]"
                     ' The signer is identified by issuer and serial number. An empty or unknown
                     ' hashAlg falls back to SHA-256 in GetHashOIDObj.
@@ -691,7 +691,7 @@ Public Class Signer
                 Return New Oid("2.16.840.1.101.3.4.2.1", HashAlgorithmName.SHA256.Name)
         End Select
     End Function
-    Private Shared Function GetHashHashAlgorithmNameObj(hashAlg As String) As HashAlgorithmName
+    Private Shared Function GetHashAlgorithmNameObj(hashAlg As String) As HashAlgorithmName
         Select Case LCase(hashAlg)
             Case LCase(HashAlgorithmName.SHA256.Name)
                 Return HashAlgorithmName.SHA256
@@ -951,7 +951,7 @@ Public Class Signer
         Dim userAssociationState As String = ""
         Dim userSpecialty As String = ""
         Dim userData As String = ""
-        Dim userCategory As Long
+        Dim nameIndex As Long
         Dim xmlDocExtension As XmlDocument = Nothing
         Dim xmlAtt As XmlAttribute
         '
@@ -966,14 +966,14 @@ Public Class Signer
                     ElseIf xmlDocExtension.ChildNodes(0).ChildNodes(0)("IA5String") IsNot Nothing Then
                         userMail = xmlDocExtension.ChildNodes(0).ChildNodes(0)("IA5String").InnerText
                     End If
-                    For userCategory = 0 To xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes.Count - 1
+                    For nameIndex = 0 To xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes.Count - 1
                         ' For 2.16.76.1.3.1, the first 8 characters are a ddMMyyyy date and the
                         ' next 11 are the Document number.
-                        If xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(userCategory).ChildNodes(0).InnerText = "2.16.76.1.3.1" Then
-                            userData = xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(userCategory).ChildNodes(1).ChildNodes(0).InnerText
+                        If xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(nameIndex).ChildNodes(0).InnerText = "2.16.76.1.3.1" Then
+                            userData = xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(nameIndex).ChildNodes(1).ChildNodes(0).InnerText
                             ' Octet string content arrives Base64 encoded from ProcessDERTag and
                             ' is decoded back as ASCII.
-                            If xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(userCategory).ChildNodes(1).ChildNodes(0).Name = [Enum].GetName(GetType(UniversalTagNumber), UniversalTagNumber.OctetString) Then
+                            If xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(nameIndex).ChildNodes(1).ChildNodes(0).Name = [Enum].GetName(GetType(UniversalTagNumber), UniversalTagNumber.OctetString) Then
                                 userData = System.Text.Encoding.ASCII.GetString(Convert.FromBase64String(userData))
                             End If
                             If userData <> "" Then
@@ -982,19 +982,19 @@ Public Class Signer
                                 userBirthDate = DateSerial(Right(userBirthDate, 4), Mid(userBirthDate, 3, 2), Left(userBirthDate, 2))
                                 userDocument = Mid(userData, 9, 11)
                             End If
-                        ElseIf xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(userCategory).ChildNodes(0).InnerText = "2.16.76.1.4.2.2.1" Then
-                            userAssociationID = xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(userCategory).ChildNodes(1).ChildNodes(0).InnerText
-                            If xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(userCategory).ChildNodes(1).ChildNodes(0).Name = [Enum].GetName(GetType(UniversalTagNumber), UniversalTagNumber.OctetString) Then
+                        ElseIf xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(nameIndex).ChildNodes(0).InnerText = "2.16.76.1.4.2.2.1" Then
+                            userAssociationID = xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(nameIndex).ChildNodes(1).ChildNodes(0).InnerText
+                            If xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(nameIndex).ChildNodes(1).ChildNodes(0).Name = [Enum].GetName(GetType(UniversalTagNumber), UniversalTagNumber.OctetString) Then
                                 userAssociationID = System.Text.Encoding.ASCII.GetString(Convert.FromBase64String(userAssociationID))
                             End If
-                        ElseIf xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(userCategory).ChildNodes(0).InnerText = "2.16.76.1.4.2.2.2" Then
-                            userAssociationState = xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(userCategory).ChildNodes(1).ChildNodes(0).InnerText
-                            If xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(userCategory).ChildNodes(1).ChildNodes(0).Name = [Enum].GetName(GetType(UniversalTagNumber), UniversalTagNumber.OctetString) Then
+                        ElseIf xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(nameIndex).ChildNodes(0).InnerText = "2.16.76.1.4.2.2.2" Then
+                            userAssociationState = xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(nameIndex).ChildNodes(1).ChildNodes(0).InnerText
+                            If xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(nameIndex).ChildNodes(1).ChildNodes(0).Name = [Enum].GetName(GetType(UniversalTagNumber), UniversalTagNumber.OctetString) Then
                                 userAssociationState = System.Text.Encoding.ASCII.GetString(Convert.FromBase64String(userAssociationState))
                             End If
-                        ElseIf xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(userCategory).ChildNodes(0).InnerText = "2.16.76.1.4.2.2.3" Then
-                            userSpecialty = xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(userCategory).ChildNodes(1).ChildNodes(0).InnerText
-                            If xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(userCategory).ChildNodes(1).ChildNodes(0).Name = [Enum].GetName(GetType(UniversalTagNumber), UniversalTagNumber.OctetString) Then
+                        ElseIf xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(nameIndex).ChildNodes(0).InnerText = "2.16.76.1.4.2.2.3" Then
+                            userSpecialty = xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(nameIndex).ChildNodes(1).ChildNodes(0).InnerText
+                            If xmlDocExtension.ChildNodes(0).ChildNodes(0).ChildNodes(nameIndex).ChildNodes(1).ChildNodes(0).Name = [Enum].GetName(GetType(UniversalTagNumber), UniversalTagNumber.OctetString) Then
                                 userSpecialty = System.Text.Encoding.ASCII.GetString(Convert.FromBase64String(userSpecialty))
                             End If
                         End If
@@ -1174,8 +1174,7 @@ Public Class Signer
                     Dim csSigned As New SignedCms()
                     For nj As Long = 0 To sourceSignerInfo.UnsignedAttributes(ni).Values.Count - 1
                         If sourceSignerInfo.UnsignedAttributes(ni).Values(nj).Oid.Value = "1.2.840.113549.1.9.16.2.14" Then
-                            Dim nested As Byte() = sourceSignerInfo.UnsignedAttributes(ni).Values(nj).RawData
-                            csSigned.Decode(nested)
+                            csSigned.Decode(sourceSignerInfo.UnsignedAttributes(ni).Values(nj).RawData)
                             Exit For
                         End If
                     Next
@@ -1555,7 +1554,7 @@ Public Class Signer
         Try
             System.Security.Cryptography.RandomNumberGenerator.Create().GetBytes(nonce)
             '
-            request = Rfc3161TimestampRequest.CreateFromSignerInfo(signerInfo, GetHashHashAlgorithmNameObj(hashAlgTSA), Nothing, nonce, True)
+            request = Rfc3161TimestampRequest.CreateFromSignerInfo(signerInfo, GetHashAlgorithmNameObj(hashAlgTSA), Nothing, nonce, True)
             '
             Dim rawContent = New ReadOnlyMemoryContent(request.Encode())
             ' This is the RFC 3161 request content type.
