@@ -17,20 +17,20 @@ Partial Public Class SyncDb
         ' the rest.
         SyncUploadControl = New Dictionary(Of String, Boolean)
 
-        Dim au As New Dictionary(Of Integer, String)
+        Dim agendas As New Dictionary(Of Integer, String)
         Dim cmd = Db.NewQuery($"SELECT ""Age_ln_Counter"", ""Fld1"" FROM ""Agendas""")
 
         Await Db.ExecQuery(cmd, Sub(r)
                                     ' Add throws if two agendas share the same counter.
-                                    au.Add(r.GetInt32(0), r.GetString(1))
+                                    agendas.Add(r.GetInt32(0), r.GetString(1))
                                 End Sub, False)
 
 
-        For Each r In au
+        For Each agenda In agendas
             Dim downloadTable As New Dictionary(Of String, Dictionary(Of String, String))
             Dim uploadTable As New Dictionary(Of String, Dictionary(Of String, String))
 
-            Await SyncCheckSyncIDHash(r, downloadTable)
+            Await SyncCheckSyncIDHash(agenda, downloadTable)
 
             RaiseEvent printLog(Me, "Download:")
             ' Downloads run in this fixed order; tables with no downloaded changes are skipped.
@@ -64,64 +64,64 @@ Partial Public Class SyncDb
 
     Private Async Function SyncUploadTableRecord(table As String, uploadTable As Dictionary(Of String, String), Optional Ignore As Boolean = False) As Task
 
-        Dim f1 As String
+        Dim recordSyncID As String
         Dim UpSync As Boolean
 
 
-        For Each suv As KeyValuePair(Of String, String) In uploadTable.ToList()
+        For Each pending As KeyValuePair(Of String, String) In uploadTable.ToList()
 
-            f1 = suv.Key
+            recordSyncID = pending.Key
             UpSync = False
-            If Not SyncUploadControl.TryGetValue($"{table}.{f1}", UpSync) Then
+            If Not SyncUploadControl.TryGetValue($"{table}.{recordSyncID}", UpSync) Then
                 UpSync = False
             End If
-            RaiseEvent printLog(Me, $"{f1} need upload? {Not UpSync}")
+            RaiseEvent printLog(Me, $"{recordSyncID} need upload? {Not UpSync}")
             If UpSync Then
-                uploadTable.Remove(f1)
+                uploadTable.Remove(recordSyncID)
                 Continue For
             End If
 
-            Dim dd As Dictionary(Of String, Object)
+            Dim record As Dictionary(Of String, Object)
 
             ' Marked before the upload is tried, so links that point back here do not recurse
             ' again; a failed record also stays marked for the rest of the run.
-            If Not SyncUploadControl.TryAdd($"{table}.{f1}", True) Then SyncUploadControl($"{table}.{f1}") = True
+            If Not SyncUploadControl.TryAdd($"{table}.{recordSyncID}", True) Then SyncUploadControl($"{table}.{recordSyncID}") = True
             UpSync = False
 
             Dim cmd = Db.NewQuery($"SELECT * FROM ""{table}"" WHERE ""Fld1"" = @syncid")
-            cmd.Parameters.AddWithValue("syncid", f1)
-            dd = Await Db.ExecQueryDic(cmd, False)
+            cmd.Parameters.AddWithValue("syncid", recordSyncID)
+            record = Await Db.ExecQueryDic(cmd, False)
 
-            If dd Is Nothing Then
+            If record Is Nothing Then
                 forceSync = True
                 Continue For
             Else
                 If table = "Pacientes" Then
-                    dd("Entity") = "Paciente"
-                    dd("EntityID") = f1
+                    record("Entity") = "Paciente"
+                    record("EntityID") = recordSyncID
                 End If
 
                 Dim value As String = ""
                 ' Rows without Fld3 leave UpSync False and are skipped below without setting
                 ' forceSync.
-                If dd.TryGetValue("Fld3", value) Then
-                    dd("Fld3") = Crypt.GetGRDeCrypt(value, HiDb.GetCounterValue(table, dd), f1)
+                If record.TryGetValue("Fld3", value) Then
+                    record("Fld3") = Crypt.GetGRDeCrypt(value, HiDb.GetCounterValue(table, record), recordSyncID)
                     Dim fld4Decrypt As String = ""
                     ' Fld4 is appended to the decrypted Fld3, and the merged text is encrypted
                     ' again and written back with Fld4 cleared.
-                    If dd.TryGetValue("Fld4", fld4Decrypt) And Trim(CStr(fld4Decrypt)) <> "" Then
+                    If record.TryGetValue("Fld4", fld4Decrypt) And Trim(fld4Decrypt) <> "" Then
 
-                        dd("Fld3") = dd("Fld3") & " " & CStr(fld4Decrypt)
-                        dd.Remove("Fld4")
+                        record("Fld3") = record("Fld3") & " " & fld4Decrypt
+                        record.Remove("Fld4")
 
                         ' Only matches if Fld4 still holds the value read above, so the upload
                         ' goes ahead only when the write-back changed a row.
                         Dim cmdup = Db.NewQuery($"UPDATE ""{table}"" SET ""Fld4"" = '', ""Fld3"" = @version WHERE ""Fld1"" = @syncid and ""Fld4"" = @fld4")
-                        cmdup.Parameters.AddWithValue("syncid", f1)
-                        cmdup.Parameters.AddWithValue("version", Crypt.GetGRCrypt(dd("Fld3"), HiDb.GetCounterValue(table, dd)))
+                        cmdup.Parameters.AddWithValue("syncid", recordSyncID)
+                        cmdup.Parameters.AddWithValue("version", Crypt.GetGRCrypt(record("Fld3"), HiDb.GetCounterValue(table, record)))
                         cmdup.Parameters.AddWithValue("fld4", fld4Decrypt)
-                        Dim ee As Integer = Await Db.ExecQueryUpdate(cmdup, False)
-                        UpSync = ee > 0
+                        Dim rowsUpdated As Integer = Await Db.ExecQueryUpdate(cmdup, False)
+                        UpSync = rowsUpdated > 0
                     Else
                         UpSync = True
                     End If
@@ -131,30 +131,30 @@ Partial Public Class SyncDb
 
             If Not UpSync Then Continue For
 
-            For Each dv As KeyValuePair(Of String, Object) In dd.ToList()
-                Dim ftable As String = DbHiDoctor.GetRelationField(table, dv.Key)
-                If ftable = "" Then Continue For
-                Dim cf As Integer
+            For Each field As KeyValuePair(Of String, Object) In record.ToList()
+                Dim linkedTable As String = DbHiDoctor.GetRelationField(table, field.Key)
+                If linkedTable = "" Then Continue For
+                Dim linkedCounter As Integer
                 ' A "P" prefix links to a patient, e.g. "P42" means counter 42 in Pacientes.
-                If dv.Key = "Comp_tx_Link" And Mid(CStr(dv.Value), 1, 1) = "P" Then
-                    cf = Val(Mid(CStr(dv.Value), 2))
-                    ftable = "Pacientes"
+                If field.Key = "Comp_tx_Link" And Mid(CStr(field.Value), 1, 1) = "P" Then
+                    linkedCounter = Val(Mid(CStr(field.Value), 2))
+                    linkedTable = "Pacientes"
                 Else
-                    cf = Val(dv.Value)
+                    linkedCounter = Val(field.Value)
                 End If
 
                 ' Val gives 0 for empty or non-numeric values, so those are not treated as links.
-                If cf > 0 Then
+                If linkedCounter > 0 Then
 
-                    Dim cmd2 = Db.NewQuery($"SELECT ""Fld1"" FROM ""{ftable}"" WHERE ""{HiDb.GetCounterName(ftable)}"" = @counter")
-                    cmd2.Parameters.AddWithValue("counter", cf)
+                    Dim cmd2 = Db.NewQuery($"SELECT ""Fld1"" FROM ""{linkedTable}"" WHERE ""{HiDb.GetCounterName(linkedTable)}"" = @counter")
+                    cmd2.Parameters.AddWithValue("counter", linkedCounter)
                     ' The counter is swapped for the linked record's Fld1, and that record is
                     ' uploaded first with an empty hash and Ignore set.
                     If Await Db.ExecQuery(cmd2, Sub(rd)
-                                                    dd(dv.Key) = rd.GetString(0)
+                                                    record(field.Key) = rd.GetString(0)
                                                 End Sub, False) Then
                         ' Each link's result replaces UpSync, so the last link processed decides.
-                        UpSync = Await SyncUploadTableRecord(ftable, dd(dv.Key), "", True)
+                        UpSync = Await SyncUploadTableRecord(linkedTable, record(field.Key), "", True)
                     End If
                 End If
             Next
@@ -163,15 +163,15 @@ Partial Public Class SyncDb
             'post sync
 
             If UpSync Then
-                Dim res As RestClient.Response = Await Rest.PostJsonBody(Of Dictionary(Of String, Object))($"/record/{table}/{suv.Key}/full",
+                Dim res As RestClient.Response = Await Rest.PostJsonBody(Of Dictionary(Of String, Object))($"/record/{table}/{pending.Key}/full",
                    New String(,) {
-                                       {"hash", suv.Value},
+                                       {"hash", pending.Value},
                                        {"ignore", IIf(Ignore, "1", "0")}},
-                  dd, True)
+                  record, True)
 
                 ' Uploads sent with Ignore leave the dictionary whatever status comes back.
                 If Ignore OrElse res.Status = HttpStatusCode.OK Then
-                    uploadTable.Remove(f1)
+                    uploadTable.Remove(recordSyncID)
                 Else
                     forceSync = True
                 End If

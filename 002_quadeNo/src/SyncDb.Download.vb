@@ -30,7 +30,7 @@ Partial Public Class SyncDb
 
             Dim cmd = Db.NewQuery("SELECT ""Fld1"", ""Fld3"", ""Fld4"", """ & HiDb.GetCounterName(table) & """ FROM """ & table & """ WHERE ""Fld1"" = @syncid")
             cmd.Parameters.AddWithValue("syncid", kvp.Key)
-            Dim result2 = Await Db.ExecQueryList(cmd, True)
+            Dim localRecord = Await Db.ExecQueryList(cmd, True)
             If SyncStatusNumber > 299 Then
                 Continue For
             End If
@@ -38,14 +38,14 @@ Partial Public Class SyncDb
             Dim root = response.Json.RootElement
 
             Dim recordVersion = root.GetProperty("record")
-            If result2 IsNot Nothing Then
+            If localRecord IsNot Nothing Then
                 ' tem registro local
-                Dim clienthistory = Crypt.GetGRDeCrypt(result2(1), result2(3), result2(0))
-                Dim skipedInfo = result2(2)
+                Dim clienthistory = Crypt.GetGRDeCrypt(localRecord(1), localRecord(3), localRecord(0))
+                Dim skippedInfo = localRecord(2)
                 ' Skipped info is appended before the prefix comparison, so it counts as part of
                 ' the local history.
-                If skipedInfo <> "" Then
-                    clienthistory = clienthistory & " " & skipedInfo
+                If skippedInfo <> "" Then
+                    clienthistory = clienthistory & " " & skippedInfo
                 End If
                 Dim serverhistory = recordVersion.GetProperty("Version").GetString
                 Dim RecordHash = kvp.Value
@@ -65,12 +65,12 @@ Partial Public Class SyncDb
                         Mid(serverhistory, 1, Len(clienthistory)) = clienthistory Then
                     ' força update
                     If recordVersion.GetProperty("LastID").GetString = "" Then
-                        Await SaveRecord(table, recordVersion, result2(3) & "-" & skipedInfo & "-" & result2(1))
+                        Await SaveRecord(table, recordVersion, localRecord(3) & "-" & skippedInfo & "-" & localRecord(1))
                     Else
                         ' A server version with a LastID is saved only after the server accepts
                         ' the reset. Otherwise forceSync is set and the record stays unchanged.
                         If Await SyncResetLastID(table, kvp.Key, RecordHash) Then
-                            Await SaveRecord(table, recordVersion, result2(3) & "-" & skipedInfo & "-" & result2(1))
+                            Await SaveRecord(table, recordVersion, localRecord(3) & "-" & skippedInfo & "-" & localRecord(1))
                         Else
                             forceSync = True
                         End If

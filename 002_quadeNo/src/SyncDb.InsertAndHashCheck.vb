@@ -14,21 +14,21 @@ Partial Public Class SyncDb
     Private Async Function InsertLocalRecord(ByVal table As String, ByVal values As Dictionary(Of String, Object)) As Task(Of Boolean)
         Dim trans As NpgsqlTransaction = Await Db.BeginTransaction
         Dim sql = $"INSERT INTO ""{table}"""
-        Dim f = ""
-        Dim p = ""
+        Dim columnList = ""
+        Dim paramList = ""
         For Each item In values
-            f = f + $"""{item.Key}"", "
-            p = p + $"@{item.Key}, "
+            columnList = columnList + $"""{item.Key}"", "
+            paramList = paramList + $"@{item.Key}, "
         Next
         ' Mid trims the trailing ", " from each list, so keys A and B give ("A", "B") VALUES (@A,
         ' @B); RETURNING gives back the generated counter.
-        Dim con = Db.NewQuery($"{sql} ({Mid(f, 1, Len(f) - 2)}) VALUES ({Mid(p, 1, Len(p) - 2)}) RETURNING ""{HiDb.GetCounterName(table)}""")
+        Dim insertCmd = Db.NewQuery($"{sql} ({Mid(columnList, 1, Len(columnList) - 2)}) VALUES ({Mid(paramList, 1, Len(paramList) - 2)}) RETURNING ""{HiDb.GetCounterName(table)}""")
         For Each item In values
-            con.Parameters.AddWithValue(item.Key, item.Value)
+            insertCmd.Parameters.AddWithValue(item.Key, item.Value)
         Next
         ' The callback writes the returned counter into values, which the version calculation
         ' below depends on.
-        If Await Db.ExecQueryOnce(con, Sub(r) values(HiDb.GetCounterName(table)) = r.GetInt64(0), False) Then
+        If Await Db.ExecQueryOnce(insertCmd, Sub(r) values(HiDb.GetCounterName(table)) = r.GetInt64(0), False) Then
             ' The UPDATE matches on the inserted Fld3 and an empty Fld4, so zero rows updated
             ' means no stamp was written and the insert is rolled back.
             Dim version = Crypt.GetGRCrypt(CStr(values("Fld3")), CInt(values(HiDb.GetCounterName(table))))
@@ -59,13 +59,13 @@ Partial Public Class SyncDb
 
     ''' <summary>
     ''' Compares the server hashes for this agenda with local rows, collects sync IDs to download
-    ''' per table, and collects deleted IDs in l for the upload check.
+    ''' per table, and collects deleted IDs in deletedIDs for the upload check.
     ''' </summary>
     Private Async Function SyncCheckSyncIDHash(ByVal agenda As KeyValuePair(Of Integer, String), ByVal download As Dictionary(Of String, Dictionary(Of String, String))) As Task
         Dim response = Await Rest.GetJson($"/sync/agenda/{agenda.Value}/getCompromissoHash?start=0&end=7", False, True)
         'Verifica na lista de hashs
         If response.Json Is Nothing Then Exit Function
-        Dim l As New Dictionary(Of String, Integer)
+        Dim deletedIDs As New Dictionary(Of String, Integer)
         With response.Json.RootElement
             Dim jtables As JsonElement
             If .TryGetProperty("tables", jtables) Then
@@ -77,8 +77,7 @@ Partial Public Class SyncDb
                         Dim syncidT As New Dictionary(Of String, String)
                         For Each tableElem In jtable.EnumerateObject
                             Dim syncid As String = tableElem.Name
-                            Dim jid = tableElem.Value
-                            Dim value As String = jid.GetString
+                            Dim value As String = tableElem.Value.GetString
                             RaiseEvent printLog(Me, syncid)
                             Dim com = Db.NewQuery($"SELECT ""Fld1"" FROM ""{table}"" WHERE ""Fld1"" = @syncid")
                             com.Parameters.AddWithValue("syncid", syncid)
@@ -98,7 +97,7 @@ Partial Public Class SyncDb
                                     ' A Ref entry for this sync ID and table marks a local
                                     ' deletion, so the record is not downloaded.
                                     If Await Db.ExecQuery(com, CType(Nothing, DbManager.DBReaderFuncCallback), True) Then
-                                        l.TryAdd(syncid, 0)
+                                        deletedIDs.TryAdd(syncid, 0)
                                         If SyncTableDeleted.TryGetValue(table, Nothing) AndAlso SyncTableDeleted.Item(table) Then
                                             Await SyncDeleteRecord(table, syncid, value)
                                         End If
@@ -133,7 +132,7 @@ Partial Public Class SyncDb
                                         New Dictionary(Of String, Object) From {{"agenda", agenda.Key},
                                         {"start", .GetProperty("start").GetDateTime},
                                         {"end", .GetProperty("end").GetDateTime}},
-                                       table, download, l)
+                                       table, download, deletedIDs)
             Next
         End With
     End Function

@@ -16,7 +16,7 @@ Partial Public Class SyncDb
 
     ''' <summary>
     ''' Walks the rows of the query, then each child table per row, recursively. In the table's
-    ''' entry of download, a key left over means pending upload: a new counter is added with an
+    ''' entry of download, a key left over means pending upload: a new sync ID is added with an
     ''' empty hash, a matching hash removes its key, and a changed hash keeps it.
     ''' </summary>
     Private Async Function SyncCheckTableUp(ByVal sql As String, ByVal params As Dictionary(Of String, Object), ByVal table As String, ByVal download As Dictionary(Of String, Dictionary(Of String, String)), Optional ByVal recList As Dictionary(Of String, Integer) = Nothing) As Task
@@ -37,60 +37,60 @@ Partial Public Class SyncDb
         Await command.PrepareAsync()
         RaiseEvent printLog(Me, command.CommandText)
         Await Me.Db.ExecQuery(command, Sub(reader As NpgsqlDataReader)
-                                           Dim counter As String = reader.GetString(0)
-                                           Dim syncID As Integer = reader.GetInt32(3)
-                                           ' A counter returned twice makes Add throw.
-                                           recList.Add(counter, syncID)
-                                           Dim row As String = Crypt.GetGRDeCrypt(reader.GetString(1), syncID, counter)
+                                           Dim recordSyncID As String = reader.GetString(0)
+                                           Dim recordCounter As Integer = reader.GetInt32(3)
+                                           ' A sync ID returned twice makes Add throw.
+                                           recList.Add(recordSyncID, recordCounter)
+                                           Dim row As String = Crypt.GetGRDeCrypt(reader.GetString(1), recordCounter, recordSyncID)
                                            ' The hash covers the decrypted row plus a non-empty
                                            ' third column, joined by a space.
                                            If Not reader.GetString(2) = "" Then
                                                row &= " " & reader.GetString(2)
                                            End If
-                                           If Not branchDownloaded.ContainsKey(counter) Then
-                                               branchDownloaded.Add(counter, "")
+                                           If Not branchDownloaded.ContainsKey(recordSyncID) Then
+                                               branchDownloaded.Add(recordSyncID, "")
                                            Else
                                                ' Hashes are compared without regard to case.
-                                               If UCase(Crypt.GetMD5Hash(row)) = UCase(branchDownloaded.Item(counter)) Then
-                                                   branchDownloaded.Remove(counter)
+                                               If UCase(Crypt.GetMD5Hash(row)) = UCase(branchDownloaded.Item(recordSyncID)) Then
+                                                   branchDownloaded.Remove(recordSyncID)
                                                End If
                                            End If
-                                           RaiseEvent printLog(Me, table & "-" & counter & "=" & UCase(Crypt.GetMD5Hash(row)) & " - " & row)
+                                           RaiseEvent printLog(Me, table & "-" & recordSyncID & "=" & UCase(Crypt.GetMD5Hash(row)) & " - " & row)
                                        End Sub, False)
         Dim subTables As Dictionary(Of String, String) = Nothing
         Dim upload_children As String = ""
         If SyncUploadSQL.TryGetValue(table, subTables) AndAlso subTables.TryGetValue("children", upload_children) Then
             ' Each item reads "table;column=counter" or "table;column=syncid". For example,
             ' "Child;ParentId=counter" gives WHERE "ParentId" = @counter.
-            Dim parr() As String = upload_children.Split(",")
-            For Each pitem In parr
-                Dim pp() As String = pitem.Split(";")
-                Dim ppsql As String = ""
-                Dim upload_counter As Boolean = False
-                Dim syncid As Boolean = False
-                Dim syncidparams As New Dictionary(Of String, Object)
-                If Mid(pp(1), Len(pp(1)) - 7, 8) = "=counter" Then
-                    ppsql = "SELECT ""Fld1"", ""Fld3"", ""Fld4"", """ & Me.HiDb.GetCounterName(pp(0)) & """ FROM """ + pp(0) + """ WHERE """ & Mid(pp(1), 1, Len(pp(1)) - 8) & """ = @counter"
-                    syncidparams.Add("counter", 0)
-                    upload_counter = True
-                ElseIf Mid(pp(1), Len(pp(1)) - 6, 7) = "=syncid" Then
-                    ppsql = "SELECT ""Fld1"", ""Fld3"", ""Fld4"", """ & Me.HiDb.GetCounterName(pp(0)) & """ FROM """ + pp(0) + """ WHERE """ & Mid(pp(1), 1, Len(pp(1)) - 7) & """ = @syncid"
-                    syncidparams.Add("syncid", 0)
-                    syncid = True
+            Dim children() As String = upload_children.Split(",")
+            For Each child In children
+                Dim childParts() As String = child.Split(";")
+                Dim childSql As String = ""
+                Dim joinByCounter As Boolean = False
+                Dim joinBySyncID As Boolean = False
+                Dim childParams As New Dictionary(Of String, Object)
+                If Mid(childParts(1), Len(childParts(1)) - 7, 8) = "=counter" Then
+                    childSql = "SELECT ""Fld1"", ""Fld3"", ""Fld4"", """ & Me.HiDb.GetCounterName(childParts(0)) & """ FROM """ + childParts(0) + """ WHERE """ & Mid(childParts(1), 1, Len(childParts(1)) - 8) & """ = @counter"
+                    childParams.Add("counter", 0)
+                    joinByCounter = True
+                ElseIf Mid(childParts(1), Len(childParts(1)) - 6, 7) = "=syncid" Then
+                    childSql = "SELECT ""Fld1"", ""Fld3"", ""Fld4"", """ & Me.HiDb.GetCounterName(childParts(0)) & """ FROM """ + childParts(0) + """ WHERE """ & Mid(childParts(1), 1, Len(childParts(1)) - 7) & """ = @syncid"
+                    childParams.Add("syncid", 0)
+                    joinBySyncID = True
                 End If
-                For Each r In recList.Keys
+                For Each parentSyncID In recList.Keys
                     Dim upload As Boolean = True
-                    If upload_counter Then
-                        ' A syncID of 0 converts to False, so that parent's children are not
+                    If joinByCounter Then
+                        ' A counter of 0 converts to False, so that parent's children are not
                         ' queried.
-                        upload = recList.Item(r)
-                        syncidparams.Item("counter") = recList.Item(r)
-                    ElseIf syncid Then
-                        syncidparams.Item("syncid") = r
+                        upload = recList.Item(parentSyncID)
+                        childParams.Item("counter") = recList.Item(parentSyncID)
+                    ElseIf joinBySyncID Then
+                        childParams.Item("syncid") = parentSyncID
                     End If
                     If upload = True Then
                         ' The child call starts its own recList but shares download.
-                        Await SyncCheckTableUp(ppsql, syncidparams, pp(0), download)
+                        Await SyncCheckTableUp(childSql, childParams, childParts(0), download)
                     End If
                 Next
             Next
