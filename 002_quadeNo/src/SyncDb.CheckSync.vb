@@ -124,9 +124,9 @@ Partial Public Class SyncDb
             ' the same key.
             With ret.Json.RootElement
                 If .TryGetProperty("tocache", toCacheValue) Then
-                    For Each Propericty As JsonProperty In toCacheValue.EnumerateObject
-                        If CacheSyncInfo.TryAdd(Propericty.Name, Propericty.Value.GetString) = False Then
-                            CacheSyncInfo(Propericty.Name) = Propericty.Value.GetString()
+                    For Each cacheEntry As JsonProperty In toCacheValue.EnumerateObject
+                        If CacheSyncInfo.TryAdd(cacheEntry.Name, cacheEntry.Value.GetString) = False Then
+                            CacheSyncInfo(cacheEntry.Name) = cacheEntry.Value.GetString()
                         End If
                     Next
                 End If

@@ -87,8 +87,8 @@ Partial Public Class SyncDb
             Dim cmd As NpgsqlCommand = NewQuery("SELECT pg_try_advisory_lock(CAST(@resourceid AS INTEGER), CAST(oid AS INTEGER)) AS locked, * FROM ( SELECT datname, oid FROM ""pg_database"" WHERE datname = current_database() ) T")
             cmd.Parameters.Add("resourceid", NpgsqlTypes.NpgsqlDbType.Bigint).Value = resourceID
             Await ExecQuery(cmd,
-                Sub(db As NpgsqlDataReader)
-                    _locked = db.GetBoolean("locked")
+                Sub(reader As NpgsqlDataReader)
+                    _locked = reader.GetBoolean("locked")
                 End Sub,
             False)
             Return _locked
@@ -100,8 +100,8 @@ Partial Public Class SyncDb
             Dim cmd As NpgsqlCommand = NewQuery("SELECT pg_advisory_unlock(CAST(@resourceid AS INTEGER), CAST(oid AS INTEGER)) AS locked, * FROM ( SELECT datname, oid FROM ""pg_database"" WHERE datname = current_database() ) T")
             cmd.Parameters.Add("resourceid", NpgsqlTypes.NpgsqlDbType.Bigint).Value = resourceID
             Await ExecQuery(cmd,
-                Sub(db As NpgsqlDataReader)
-                    _locked = db.GetBoolean("locked")
+                Sub(reader As NpgsqlDataReader)
+                    _locked = reader.GetBoolean("locked")
                 End Sub,
             False)
             Return _locked

@@ -64,8 +64,7 @@ Partial Public Class SyncDb
             ' With no media type and no options, the body goes out as application/json with UTF-8
             ' and the Web serializer defaults, so property names are camelCase. The body is
             ' serialized when the request is sent, not here.
-            Dim content As JsonContent = JsonContent.Create(Of TBody)(body, Nothing, Nothing)
-            request.Content = content
+            request.Content = JsonContent.Create(Of TBody)(body, Nothing, Nothing)
             Return Await SendJson(request, False, debug)
         End Function
 

@@ -20,7 +20,7 @@ Partial Public Class SyncDb
         ''' Tries each server address at most once. Json is Nothing after any failure, and Status is
         ''' set only when a reply arrived.
         ''' </summary>
-        Public Async Function SendJson(request As HttpRequestMessage, Optional ignory404 As Boolean = False, Optional debug As Boolean = False) As Task(Of Response)
+        Public Async Function SendJson(request As HttpRequestMessage, Optional ignore404 As Boolean = False, Optional debug As Boolean = False) As Task(Of Response)
             Dim r As New Response
 
             Dim retrycount As Integer = 0
@@ -65,7 +65,7 @@ Partial Public Class SyncDb
                                     End Try
 
                                     RaiseEvent AuthFail(Me)
-                                ElseIf r_res.StatusCode = Net.HttpStatusCode.NotFound And ignory404 Then
+                                ElseIf r_res.StatusCode = Net.HttpStatusCode.NotFound And ignore404 Then
 
                                 ElseIf r_res.StatusCode = Net.HttpStatusCode.Gone Then
                                     ' resource has been removed
@@ -140,27 +140,27 @@ Partial Public Class SyncDb
             Return r
         End Function
 
-        Public Async Function GetJson(url As String, Optional ignory404 As Boolean = False, Optional debug As Boolean = False) As Task(Of Response)
-            Return Await GetJson(MakeUrl(url), ignory404, debug)
+        Public Async Function GetJson(url As String, Optional ignore404 As Boolean = False, Optional debug As Boolean = False) As Task(Of Response)
+            Return Await GetJson(MakeUrl(url), ignore404, debug)
         End Function
 
-        Public Async Function GetJson(url As String, params(,) As String, Optional ignory404 As Boolean = False, Optional debug As Boolean = False) As Task(Of Response)
-            Dim b = MakeUrl(url)
+        Public Async Function GetJson(url As String, params(,) As String, Optional ignore404 As Boolean = False, Optional debug As Boolean = False) As Task(Of Response)
+            Dim builder = MakeUrl(url)
             ' The existing query is passed in so the params are combined with it.
-            b.Query = MakeQueryString(params, b.Query)
+            builder.Query = MakeQueryString(params, builder.Query)
 
-            Return Await GetJson(b, ignory404, debug)
+            Return Await GetJson(builder, ignore404, debug)
         End Function
 
-        Public Async Function GetJson(url As String, params As Dictionary(Of String, String), Optional ignory404 As Boolean = False, Optional debug As Boolean = False) As Task(Of Response)
-            Dim b = MakeUrl(url)
-            b.Query = MakeQueryString(params, b.Query)
+        Public Async Function GetJson(url As String, params As Dictionary(Of String, String), Optional ignore404 As Boolean = False, Optional debug As Boolean = False) As Task(Of Response)
+            Dim builder = MakeUrl(url)
+            builder.Query = MakeQueryString(params, builder.Query)
 
-            Return Await GetJson(b, ignory404, debug)
+            Return Await GetJson(builder, ignore404, debug)
         End Function
 
-        Public Async Function GetJson(url As UriBuilder, Optional ignory404 As Boolean = False, Optional debug As Boolean = False) As Task(Of Response)
-            Return Await SendJson(MakeRequest(HttpMethod.Get, url), ignory404, debug)
+        Public Async Function GetJson(url As UriBuilder, Optional ignore404 As Boolean = False, Optional debug As Boolean = False) As Task(Of Response)
+            Return Await SendJson(MakeRequest(HttpMethod.Get, url), ignore404, debug)
         End Function
 
     End Class

@@ -23,15 +23,15 @@ Partial Public Class SyncDb
       If ServerNumbers Is Nothing OrElse ServerNumbers = "" Then ServerNumbers = "99"
       Rest.UrlClear()
       If devs = "1" Then
-        Dim arrTmp = ServerNumbers.Split(",")
-        For Each dev In arrTmp
+        Dim numbers = ServerNumbers.Split(",")
+        For Each number In numbers
           ' "5" becomes "sync05".
-          Rest.UrlAdd($"https://sync{dev.PadLeft(2, "0"c)}.sync-host.example/dev/sync/", False)
+          Rest.UrlAdd($"https://sync{number.PadLeft(2, "0"c)}.sync-host.example/dev/sync/", False)
         Next
       Else
-        Dim arrTmp = ServerNumbers.Split(",")
-        For Each dev In arrTmp
-          Rest.UrlAdd($"https://sync{dev.PadLeft(2, "0"c)}.sync-host.example/sync/", False)
+        Dim numbers = ServerNumbers.Split(",")
+        For Each number In numbers
+          Rest.UrlAdd($"https://sync{number.PadLeft(2, "0"c)}.sync-host.example/sync/", False)
         Next
       End If
       Dim SyncDue As Boolean = True
@@ -83,8 +83,7 @@ Partial Public Class SyncDb
     Dim ClientInfo = Rest.GetClientInfo
     ' Only status 200 stores a new success time. Other outcomes report the previous one.
     If SyncStatusNumber = 200 Then
-      Dim y = Await Db.GetServerDateTimeUTC()
-      LastSyncOk = Format(y, "yyyy-MM-ddTHH:mm:ss")
+      LastSyncOk = Format(Await Db.GetServerDateTimeUTC(), "yyyy-MM-ddTHH:mm:ss")
       Await HiDb.SetHiDbProperty("CxSyncLastSyncOk", LastSyncOk)
       ClientInfo.Add("dateLastOkSync", LastSyncOk)
     Else

@@ -199,7 +199,7 @@ Partial Public Class SyncDb
             End If
 
             ' gather Client Info
-            L = cxExecute(IIf(FullInfo, 0, cmdGatherInfoIDBag))
+            L = cxExecute(IIf(FullInfo, itAll, cmdGatherInfoIDBag))
             If L > 0 Then
                 Info = Space(L)
                 cxReadBuffer(Info, L)
@@ -286,19 +286,19 @@ Partial Public Class SyncDb
 
         Public Shared Function GetGRDeCrypt(ByVal Version As String, ByVal Counter As Integer, ByVal SyncID As String) As String
 
-            Dim vSerialNumber As String = Space(Len(Version) + grBufferLength)
+            Dim decrypted As String = Space(Len(Version) + grBufferLength)
             Dim l As Long
-            GR(grDeCrypt, Counter, grTrash, Version, vSerialNumber)
+            GR(grDeCrypt, Counter, grTrash, Version, decrypted)
             ' A missing or leading null falls back to the SyncID passed in, not to an empty
             ' string.
-            l = InStr(vSerialNumber, vbNullChar) - 1
+            l = InStr(decrypted, vbNullChar) - 1
             If l > 0 Then
-                vSerialNumber = Left(vSerialNumber, l)
+                decrypted = Left(decrypted, l)
             Else
-                vSerialNumber = SyncID
+                decrypted = SyncID
             End If
 
-            Return vSerialNumber
+            Return decrypted
 
         End Function
     End Class

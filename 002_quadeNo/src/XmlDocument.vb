@@ -231,11 +231,9 @@ Public Class XmlDocument
     End Function
 
     Public Sub Sort(ByVal Node As Object, ByVal SubNodes As Boolean)
-        Dim myLength As Integer
         ' The native sort takes the flag as an integer, 1 to include sub-nodes and 0 for the node
         ' alone.
-        myLength = IIf(SubNodes, 1, 0)
-        Call xmlpSortNode(myHandle, NodePath(Node), myLength)
+        Call xmlpSortNode(myHandle, NodePath(Node), IIf(SubNodes, 1, 0))
     End Sub
 
     Public Sub SortByPath(ByVal Node As Object, ByVal SortPath As String)

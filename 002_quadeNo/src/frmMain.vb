@@ -138,7 +138,6 @@ Public Class frmMain
         ' Config Tray icon
         TrayNotifyIcon.Icon = Me.Icon
         TrayNotifyIcon.Text = Application.ProductName
-        TrayNotifyIcon.Text = Application.ProductName
         ' Config animated size: the smallest size the form allows (Windows clamps 0 to it; Mono fails
         ' drawing a zero-size window)
         Me.Width = Me.MinimumSize.Width
