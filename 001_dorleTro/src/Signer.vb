@@ -860,7 +860,7 @@ Public Class Signer
             For iSigner = 0 To csSigned.SignerInfos.Count - 1
                 xmlNode = xmlDoc.CreateElement("Signature")
                 ' The sentinel stays in place when the signer has no signingTime attribute.
-                signTime = CDate("01/01/1000 00:00:00")
+                signTime = #1/1/1000#
                 For iAttrib = 0 To csSigned.SignerInfos(iSigner).SignedAttributes.Count - 1
                     ' 1.2.840.113549.1.9.5 is the PKCS #9 signingTime attribute.
                     If csSigned.SignerInfos(iSigner).SignedAttributes(iAttrib).Oid.Value = "1.2.840.113549.1.9.5" Then
@@ -871,7 +871,7 @@ Public Class Signer
                             End If
                         Next
                     End If
-                    If signTime <> CDate("01/01/1000 00:00:00") Then
+                    If signTime <> #1/1/1000# Then
                         Exit For
                     End If
                 Next
