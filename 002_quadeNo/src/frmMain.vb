@@ -183,7 +183,7 @@ Public Class frmMain
     ''' </summary>
     Private Sub UpdateGrid(dbID As String, dbDescription As String, syncLastDate As String, syncMsg As String, syncStatus As Byte, syncErrorMsg As String)
 
-        Dim rowIndex As Long = -1
+        Dim rowIndex As Integer = -1
 
         ' Check if exists
         For Each Row As DataGridViewRow In Me.grdDatabases.Rows
@@ -196,37 +196,37 @@ Public Class frmMain
         If rowIndex = -1 Then
             ' Add
             rowIndex = Me.grdDatabases.Rows.Add(dbDescription, syncLastDate, syncMsg)
-            Me.grdDatabases.Rows(CInt(rowIndex)).Tag = dbID
+            Me.grdDatabases.Rows(rowIndex).Tag = dbID
             ' The first row fits the initial height. Each later row grows the form by the row
             ' height plus 1 and re-anchors it bottom-right, but only while it still fits the
             ' working area.
             If Me.grdDatabases.Rows.Count > 1 Then
-                If Me.Height + Me.grdDatabases.Rows(CInt(rowIndex)).Height + 1 < Screen.PrimaryScreen.WorkingArea.Height Then
-                    Me.Height = Me.Height + Me.grdDatabases.Rows(CInt(rowIndex)).Height + 1
+                If Me.Height + Me.grdDatabases.Rows(rowIndex).Height + 1 < Screen.PrimaryScreen.WorkingArea.Height Then
+                    Me.Height = Me.Height + Me.grdDatabases.Rows(rowIndex).Height + 1
                     Me.Location = New Point(Screen.PrimaryScreen.WorkingArea.Width - Me.Width, Screen.PrimaryScreen.WorkingArea.Height - Me.Height)
                 End If
             End If
         Else
             ' Update
-            If syncLastDate IsNot Nothing Then Me.grdDatabases.Rows(CInt(rowIndex)).Cells(1).Value = syncLastDate
-            Me.grdDatabases.Rows(CInt(rowIndex)).Cells(2).Value = syncMsg
+            If syncLastDate IsNot Nothing Then Me.grdDatabases.Rows(rowIndex).Cells(1).Value = syncLastDate
+            Me.grdDatabases.Rows(rowIndex).Cells(2).Value = syncMsg
         End If
 
         If syncStatus = 1 Then
             ' All rows share the one animated bitmap, so any non-1 status stops its animation.
             ImageAnimator.Animate(Me.animatedImages(0), Me.evHandler)
-            Me.grdDatabases.Rows(CInt(rowIndex)).Cells(3).Value = Me.animatedImages(0)
+            Me.grdDatabases.Rows(rowIndex).Cells(3).Value = Me.animatedImages(0)
         Else
             ImageAnimator.StopAnimate(Me.animatedImages(0), Me.evHandler)
             If syncStatus = 0 Then
-                Me.grdDatabases.Rows(CInt(rowIndex)).Cells(3).Value = My.Resources.Resource1.SyncSuccess
+                Me.grdDatabases.Rows(rowIndex).Cells(3).Value = My.Resources.Resource1.SyncSuccess
             ElseIf syncStatus = 3 Then
-                Me.grdDatabases.Rows(CInt(rowIndex)).Cells(3).Value = My.Resources.Resource1.Empty
+                Me.grdDatabases.Rows(rowIndex).Cells(3).Value = My.Resources.Resource1.Empty
             Else
-                Me.grdDatabases.Rows(CInt(rowIndex)).Cells(3).Value = My.Resources.Resource1.SyncError
+                Me.grdDatabases.Rows(rowIndex).Cells(3).Value = My.Resources.Resource1.SyncError
             End If
         End If
-        Me.grdDatabases.Rows(CInt(rowIndex)).Cells(3).ToolTipText = syncErrorMsg
+        Me.grdDatabases.Rows(rowIndex).Cells(3).ToolTipText = syncErrorMsg
 
         Me.grdDatabases.Refresh()
 
